@@ -93,8 +93,8 @@ Friend NotInheritable Class RSManager
                 Dim sResources As New XmlDocument
                 sResources.LoadXml(sRoot.OuterXml)
                 Dim iTime As Integer
-                If sRoot.Attributes.Item("cacheDuration") IsNot Nothing Then
-                    If Int32.TryParse(sRoot.Attributes.Item("cacheDuration").Value, NumberStyles.Integer, CultureInfo.InvariantCulture, iTime) Then
+                If sRoot.Attributes.ItemOf("cacheDuration") IsNot Nothing Then
+                    If Int32.TryParse(sRoot.Attributes.ItemOf("cacheDuration").Value, NumberStyles.Integer, CultureInfo.InvariantCulture, iTime) Then
                         If iTime > 0 Then
                             ' Only a positive integer cacheDuration on the infoPage element
                             ' caches the copy. A missing, zero, negative or unparsable value
@@ -131,8 +131,8 @@ Friend NotInheritable Class RSManager
                 Dim sResources As New XmlDocument
                 sResources.LoadXml(sRoot.OuterXml)
                 Dim iTime As Integer
-                If sRoot.Attributes.Item("cacheDuration") IsNot Nothing Then
-                    If Int32.TryParse(sRoot.Attributes.Item("cacheDuration").Value, NumberStyles.Integer, CultureInfo.InvariantCulture, iTime) Then
+                If sRoot.Attributes.ItemOf("cacheDuration") IsNot Nothing Then
+                    If Int32.TryParse(sRoot.Attributes.ItemOf("cacheDuration").Value, NumberStyles.Integer, CultureInfo.InvariantCulture, iTime) Then
                         If iTime > 0 Then
                             HttpRuntime.Cache.Insert(cacheKey, sResources, New Caching.CacheDependency(Helper.PathInfo(PathInfoTypes.Resources)), Date.Now.AddSeconds(iTime), TimeSpan.Zero)
                         End If
@@ -170,8 +170,8 @@ Friend NotInheritable Class RSManager
             ' invariant culture; for example "300" keeps it for five minutes unless the file
             ' changes first. The built settings objects read the same attribute through
             ' GetInt, which accepts negative values as their absolute value.
-            If sRoot.Attributes.Item("cacheDuration") IsNot Nothing Then
-                If Int32.TryParse(sRoot.Attributes.Item("cacheDuration").Value, NumberStyles.Integer, CultureInfo.InvariantCulture, iTime) Then
+            If sRoot.Attributes.ItemOf("cacheDuration") IsNot Nothing Then
+                If Int32.TryParse(sRoot.Attributes.ItemOf("cacheDuration").Value, NumberStyles.Integer, CultureInfo.InvariantCulture, iTime) Then
                     If iTime > 0 Then
                         HttpRuntime.Cache.Insert(cacheKey, xSettings, New Caching.CacheDependency(Helper.PathInfo(PathInfoTypes.Settings)), Date.Now.AddSeconds(iTime), TimeSpan.Zero)
                     End If
@@ -427,7 +427,7 @@ Friend NotInheritable Class RSManager
         Dim Filters As New List(Of LogFilter)
         Dim fNodes As XmlNodeList = node.SelectNodes("Filter")
         For Each fNode As XmlNode In fNodes
-            Dim fType As XmlAttribute = fNode.Attributes.Item("type")
+            Dim fType As XmlAttribute = fNode.Attributes.ItemOf("type")
             ' Filters with a missing or unrecognised type attribute are dropped without
             ' notice.
             If fType IsNot Nothing AndAlso [Enum].IsDefined(GetType(LogFilterTypes), fType.Value) Then
@@ -445,12 +445,12 @@ Friend NotInheritable Class RSManager
         Dim filters As New LogFilters(action, New List(Of LogFilter))
         If root Is Nothing Then Return filters
 
-        Dim enab As XmlAttribute = root.Attributes.Item("enabled")
+        Dim enab As XmlAttribute = root.Attributes.ItemOf("enabled")
         Dim isTrue As Boolean = False
         ' Filters apply only when the enabled attribute parses as True. Otherwise the caller's
         ' default action is kept with an empty filter list, and defaultAction is not read.
         If enab IsNot Nothing AndAlso Boolean.TryParse(enab.Value, isTrue) AndAlso isTrue Then
-            Dim def As XmlAttribute = root.Attributes.Item("defaultAction")
+            Dim def As XmlAttribute = root.Attributes.ItemOf("defaultAction")
             If def IsNot Nothing AndAlso [Enum].IsDefined(GetType(LogFiltersDefaultActions), def.Value) Then
                 action = CType([Enum].Parse(GetType(LogFiltersDefaultActions), def.Value), LogFiltersDefaultActions)
             End If
@@ -465,7 +465,7 @@ Friend NotInheritable Class RSManager
 
         Dim tNodes As XmlNodeList = root.SelectNodes("Target")
         For Each tNode As XmlNode In tNodes
-            Dim atType As XmlAttribute = tNode.Attributes.Item("type")
+            Dim atType As XmlAttribute = tNode.Attributes.ItemOf("type")
             If atType IsNot Nothing Then
                 Dim sType As String = atType.Value
                 ' Targets whose type is not a LogTargets member name are skipped. maxItems
@@ -492,8 +492,8 @@ Friend NotInheritable Class RSManager
         If profileRef IsNot Nothing Then
             Dim dNodes As XmlNodeList = profileRef.SelectNodes("Detail")
             For Each dNode As XmlNode In dNodes
-                Dim atName As XmlAttribute = dNode.Attributes.Item("name")
-                Dim atEnabled As XmlAttribute = dNode.Attributes.Item("enabled")
+                Dim atName As XmlAttribute = dNode.Attributes.ItemOf("name")
+                Dim atEnabled As XmlAttribute = dNode.Attributes.ItemOf("enabled")
                 Dim isTrue As Boolean = False
                 If atEnabled IsNot Nothing AndAlso Boolean.TryParse(atEnabled.Value, isTrue) Then
                     If isTrue Then
@@ -520,8 +520,8 @@ Friend NotInheritable Class RSManager
 
         Dim etNodes As XmlNodeList = root.SelectNodes("EventType")
         For Each etNode As XmlElement In etNodes
-            Dim atName As XmlAttribute = etNode.Attributes.Item("name")
-            Dim atProfile As XmlAttribute = etNode.Attributes.Item("profile")
+            Dim atName As XmlAttribute = etNode.Attributes.ItemOf("name")
+            Dim atProfile As XmlAttribute = etNode.Attributes.ItemOf("profile")
             Dim tName As EventLogTypes
             ' Event types that lack a name or profile attribute, or whose name is not an
             ' EventLogTypes member, are skipped.
@@ -544,7 +544,7 @@ Friend NotInheritable Class RSManager
             If xaName = String.Empty Then
                 rtnValue = xNode.InnerText
             Else
-                Dim a As XmlAttribute = xNode.Attributes.Item(xaName)
+                Dim a As XmlAttribute = xNode.Attributes.ItemOf(xaName)
                 If a IsNot Nothing Then rtnValue = a.Value
             End If
         End If
@@ -608,12 +608,12 @@ Friend NotInheritable Class RSManager
             For Each aKey As XmlNode In keys
                 ' A later key with the same name overwrites an earlier one. Hashtable lookups
                 ' are case-sensitive, so a name must match the requested key exactly.
-                resourceTable.Item(aKey.Attributes.Item("name").Value) = aKey.InnerText
+                resourceTable.Item(aKey.Attributes.ItemOf("name").Value) = aKey.InnerText
             Next
 
             Dim iTime As Integer
-            If sRoot.Attributes.Item("cacheDuration") IsNot Nothing Then
-                If Int32.TryParse(sRoot.Attributes.Item("cacheDuration").Value, NumberStyles.Integer, CultureInfo.InvariantCulture, iTime) Then
+            If sRoot.Attributes.ItemOf("cacheDuration") IsNot Nothing Then
+                If Int32.TryParse(sRoot.Attributes.ItemOf("cacheDuration").Value, NumberStyles.Integer, CultureInfo.InvariantCulture, iTime) Then
                     If iTime > 0 Then
                         ' The table is cached only for a positive integer cacheDuration on the
                         ' root; otherwise it is rebuilt on each lookup.

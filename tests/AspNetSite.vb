@@ -1,0 +1,78 @@
+Imports System.IO
+Imports System.Reflection
+Imports System.Web
+Imports System.Web.Hosting
+
+''' <summary>
+''' An ASP.NET application domain of the test's own making, over a copy of src/App_Data (with
+''' Settings.xml edited as asked) in a new folder, and the built assemblies in its bin folder.
+''' </summary>
+Public Class AspNetSite
+    Inherits MarshalByRefObject
+
+    ''' <summary>
+    ''' replacements holds pairs of texts: each first one in Settings.xml becomes the second.
+    ''' </summary>
+    Private Shared Function Create(ByVal replacements() As String) As AspNetSite
+        Dim here As String = Path.GetDirectoryName(GetType(AspNetSite).Assembly.Location)
+        Dim root As String = Path.Combine(Path.GetTempPath(), "spotafault-" & Guid.NewGuid().ToString("N"))
+        Dim resources As String = Path.Combine(root, "App_Data", "SpotAFault", "Resources")
+        Directory.CreateDirectory(Path.Combine(root, "bin"))
+        Directory.CreateDirectory(Path.Combine(root, "App_Data", "SpotAFault", "Logs"))
+        Directory.CreateDirectory(resources)
+        For Each file As String In Directory.GetFiles(here, "*.dll")
+            IO.File.Copy(file, Path.Combine(root, "bin", Path.GetFileName(file)))
+        Next
+        For Each file As String In Directory.GetFiles(Path.Combine(here, "App_Data", "SpotAFault", "Resources"))
+            IO.File.Copy(file, Path.Combine(resources, Path.GetFileName(file)))
+        Next
+        Dim settings As String = Path.Combine(resources, "Settings.xml")
+        Dim text As String = IO.File.ReadAllText(settings)
+        For i As Integer = 0 To replacements.Length - 1 Step 2
+            text = text.Replace(replacements(i), replacements(i + 1))
+        Next
+        IO.File.WriteAllText(settings, text)
+        Return DirectCast(ApplicationHost.CreateApplicationHost(GetType(AspNetSite), "/", root), AspNetSite)
+    End Function
+
+    ''' <summary>
+    ''' Runs a shared method inside a new site's domain and fails the test with whatever it threw.
+    ''' </summary>
+    Public Shared Sub Run(ByVal test As Action, ByVal ParamArray replacements() As String)
+        Dim failure As String = Create(replacements).Invoke(test.Method.DeclaringType.AssemblyQualifiedName, test.Method.Name)
+        If failure IsNot Nothing Then Throw New Xunit.Sdk.XunitException(failure)
+    End Sub
+
+    Public Function Invoke(ByVal typeName As String, ByVal methodName As String) As String
+        Try
+            Type.GetType(typeName).GetMethod(methodName).Invoke(Nothing, Nothing)
+            Return Nothing
+        Catch ex As TargetInvocationException
+            Return ex.InnerException.ToString()
+        End Try
+    End Function
+
+    Public Overrides Function InitializeLifetimeService() As Object
+        Return Nothing
+    End Function
+
+    ''' <summary>
+    ''' Makes the current request one from another machine, as a browser elsewhere would send it.
+    ''' </summary>
+    Public Shared Sub RequestFromElsewhere()
+        HttpContext.Current = New HttpContext(New RemoteRequest())
+    End Sub
+
+    Private Class RemoteRequest
+        Inherits SimpleWorkerRequest
+
+        Public Sub New()
+            MyBase.New("default.aspx", String.Empty, New StringWriter())
+        End Sub
+
+        Public Overrides Function GetRemoteAddress() As String
+            Return "203.0.113.7"
+        End Function
+    End Class
+
+End Class
