@@ -797,7 +797,9 @@ Friend Class EventCollection
 
     Try
       Dim rootElement As XmlElement = xml.DocumentElement
-      Dim eventInfo As XmlElement = DirectCast(rootElement.SelectSingleNode(My.Resources.EventLogSingleEventXpath.Replace("{0}", id)).SelectSingleNode("CompleteEventDetails"), XmlElement)
+      Dim eventNode As XmlNode = rootElement.SelectSingleNode(My.Resources.EventLogSingleEventXpath.Replace("{0}", id))
+      If eventNode Is Nothing Then Return Nothing
+      Dim eventInfo As XmlElement = DirectCast(eventNode.SelectSingleNode("CompleteEventDetails"), XmlElement)
       Dim value As XmlDocument = XmlUtilities.CreateXmlDocument(False, "")
       Dim rootName As String = My.Resources.EventXmlRootName
 
@@ -842,7 +844,9 @@ Friend Class EventCollection
 
     Try
       Dim rootElement As XmlElement = xml.DocumentElement
-      Dim eventInfo As XmlElement = DirectCast(rootElement.SelectSingleNode(My.Resources.EventLogSingleEventXpath.Replace("{0}", id)).SelectSingleNode("CompleteEventDetails"), XmlElement)
+      Dim eventNode As XmlNode = rootElement.SelectSingleNode(My.Resources.EventLogSingleEventXpath.Replace("{0}", id))
+      If eventNode Is Nothing Then Return Nothing
+      Dim eventInfo As XmlElement = DirectCast(eventNode.SelectSingleNode("CompleteEventDetails"), XmlElement)
       Dim value As XmlDocument = XmlUtilities.CreateXmlDocument(False, "")
       Dim rootName As String = My.Resources.EventXmlRootName
 
@@ -903,7 +907,9 @@ Friend Class EventCollection
 
     Try
       Dim rootElement As XmlElement = xml.DocumentElement
-      Dim eventElement As XmlElement = DirectCast(rootElement.SelectSingleNode(My.Resources.EventLogSingleEventXpath.Replace("{0}", id)).SelectSingleNode("CompleteEventDetails"), XmlElement)
+      Dim eventNode As XmlNode = rootElement.SelectSingleNode(My.Resources.EventLogSingleEventXpath.Replace("{0}", id))
+      If eventNode Is Nothing Then Return value
+      Dim eventElement As XmlElement = DirectCast(eventNode.SelectSingleNode("CompleteEventDetails"), XmlElement)
       
       If eventElement IsNot Nothing Then
         Dim base64Content As String = eventElement.InnerText
@@ -945,7 +951,9 @@ Friend Class EventCollection
 
     Try
       Dim rootElement As XmlElement = xml.DocumentElement
-      Dim eventElement As XmlElement = DirectCast(rootElement.SelectSingleNode(My.Resources.EventLogSingleEventXpath.Replace("{0}", id)).SelectSingleNode("CompleteEventDetails"), XmlElement)
+      Dim eventNode As XmlNode = rootElement.SelectSingleNode(My.Resources.EventLogSingleEventXpath.Replace("{0}", id))
+      If eventNode Is Nothing Then Return value
+      Dim eventElement As XmlElement = DirectCast(eventNode.SelectSingleNode("CompleteEventDetails"), XmlElement)
 
       If eventElement IsNot Nothing Then
         Dim base64Content As String = eventElement.InnerText

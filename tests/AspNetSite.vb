@@ -13,7 +13,7 @@ Public Class AspNetSite
     ''' <summary>
     ''' replacements holds pairs of texts: each first one in Settings.xml becomes the second.
     ''' </summary>
-    Private Shared Function Create(ByVal replacements() As String) As AspNetSite
+    Private Shared Function NewSiteFolder(ByVal replacements() As String) As String
         Dim here As String = Path.GetDirectoryName(GetType(AspNetSite).Assembly.Location)
         Dim root As String = Path.Combine(Path.GetTempPath(), "spotafault-" & Guid.NewGuid().ToString("N"))
         Dim resources As String = Path.Combine(root, "App_Data", "SpotAFault", "Resources")
@@ -32,16 +32,20 @@ Public Class AspNetSite
             text = text.Replace(replacements(i), replacements(i + 1))
         Next
         IO.File.WriteAllText(settings, text)
-        Return DirectCast(ApplicationHost.CreateApplicationHost(GetType(AspNetSite), "/", root), AspNetSite)
+        Return root
     End Function
 
     ''' <summary>
     ''' Runs a shared method inside a new site's domain and fails the test with whatever it threw.
+    ''' Returns the site's folder.
     ''' </summary>
-    Public Shared Sub Run(ByVal test As Action, ByVal ParamArray replacements() As String)
-        Dim failure As String = Create(replacements).Invoke(test.Method.DeclaringType.AssemblyQualifiedName, test.Method.Name)
+    Public Shared Function Run(ByVal test As Action, ByVal ParamArray replacements() As String) As String
+        Dim root As String = NewSiteFolder(replacements)
+        Dim site = DirectCast(ApplicationHost.CreateApplicationHost(GetType(AspNetSite), "/", root), AspNetSite)
+        Dim failure As String = site.Invoke(test.Method.DeclaringType.AssemblyQualifiedName, test.Method.Name)
         If failure IsNot Nothing Then Throw New Xunit.Sdk.XunitException(failure)
-    End Sub
+        Return root
+    End Function
 
     Public Function Invoke(ByVal typeName As String, ByVal methodName As String) As String
         Try
