@@ -390,6 +390,8 @@ Public NotInheritable Class EventViewer : Implements System.Web.IHttpHandler
             _Filter.Errors = ViewerSettings.DefaultFilter.Errors
             _Filter.Information = ViewerSettings.DefaultFilter.Information
             _Filter.Warnings = ViewerSettings.DefaultFilter.Warnings
+            _Filter.Heartbeats = ViewerSettings.DefaultFilter.Heartbeats
+            _Filter.TextIsMatch = ViewerSettings.DefaultFilter.TextIsMatch
             _Filter.LatestDate = ViewerSettings.DefaultFilter.LatestDate
             _Filter.ItemsPerPage = ViewerSettings.DefaultFilter.ItemsPerPage
             _Filter.SearchString = ViewerSettings.DefaultFilter.SearchString

@@ -40,6 +40,11 @@ Public Class ViewerTests
                                "filterTypes", "5", "filterMatch", "0", "filterText", "^event (\d|1\d)$", "isRegex", "on",
                                "sortTypes", "3"))
         Assert.Equal({26, 23, 20}, Codes(page))
+
+        ' Without a match choice, the text search matches, as Settings.xml's TextFilter isMatch says.
+        page = Body(_Site.Post(Nothing, "filterDisplay", "Show", "error", "on", "warning", "on", "info", "on",
+                               "startDate", Today(-1), "endDate", Today(0), "filterText", "event 2"))
+        Assert.Matches("Events 1 to 10 of 10", page)
     End Sub
 
     <Fact>
