@@ -4,14 +4,14 @@ Imports System.Web
 Imports System.Web.Hosting
 
 ''' <summary>
-''' An ASP.NET application domain of the test's own making, over a copy of src/App_Data (with
-''' Settings.xml edited as asked) in a new folder, and the built assemblies in its bin folder.
+''' An ASP.NET application domain of the test's own making, over a copy of src/App_Data and of the
+''' example's web.config (both edited as asked) in a new folder, and the built assemblies in its bin.
 ''' </summary>
 Public Class AspNetSite
     Inherits MarshalByRefObject
 
     ''' <summary>
-    ''' replacements holds pairs of texts: each first one in Settings.xml becomes the second.
+    ''' replacements holds pairs of texts: each first one in Settings.xml and web.config becomes the second.
     ''' </summary>
     Private Shared Function NewSiteFolder(ByVal replacements() As String) As String
         Dim here As String = Path.GetDirectoryName(GetType(AspNetSite).Assembly.Location)
@@ -26,12 +26,14 @@ Public Class AspNetSite
         For Each file As String In Directory.GetFiles(Path.Combine(here, "App_Data", "SpotAFault", "Resources"))
             IO.File.Copy(file, Path.Combine(resources, Path.GetFileName(file)))
         Next
-        Dim settings As String = Path.Combine(resources, "Settings.xml")
-        Dim text As String = IO.File.ReadAllText(settings)
-        For i As Integer = 0 To replacements.Length - 1 Step 2
-            text = text.Replace(replacements(i), replacements(i + 1))
+        IO.File.Copy(Path.Combine(here, "web.config"), Path.Combine(root, "web.config"))
+        For Each edited As String In {Path.Combine(resources, "Settings.xml"), Path.Combine(root, "web.config")}
+            Dim text As String = IO.File.ReadAllText(edited)
+            For i As Integer = 0 To replacements.Length - 1 Step 2
+                text = text.Replace(replacements(i), replacements(i + 1))
+            Next
+            IO.File.WriteAllText(edited, text)
         Next
-        IO.File.WriteAllText(settings, text)
         Return root
     End Function
 

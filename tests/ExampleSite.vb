@@ -7,7 +7,8 @@ Imports System.Xml
 ''' <summary>
 ''' The example site that the README's start command runs, on its own port, with a log that
 ''' EventLogger wrote: 28 events "event 1" to "event 28" (codes 1 to 28, Error, Warning and
-''' Information in turn) and three Heartbeat events, "delete me" and twice "clear me".
+''' Information in turn) and three Heartbeat events, "delete me" and twice "clear me"; and, in its
+''' SQL Server stand-in, the events of SeedSqlStore.
 ''' </summary>
 Public Class ExampleSite
     Implements IDisposable
@@ -22,6 +23,8 @@ Public Class ExampleSite
         Script("start")
         File.Copy(seeded, Path.Combine(_Repository, "example", "run", Port, "site", "App_Data", "SpotAFault", "Logs", "EventLog.xml"), True)
         _Log.Load(seeded)
+        AspNetSite.Run(AddressOf SeedSqlStore, "<Target type=""ToMSSQL"" enabled=""false""", "<Target type=""ToMSSQL"" enabled=""true""",
+                       "127.0.0.1,14330", "127.0.0.1," & (CInt(Port) + 3))
     End Sub
 
     Public Shared Sub SeedLog()
@@ -31,6 +34,19 @@ Public Class ExampleSite
         Next
         For Each message As String In {"delete me", "clear me", "clear me"}
             EventLogger.LogEvent(EventLogger.ExtendedProviderDetails(message, 99, EventLogTypes.Heartbeat))
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Writes to the site's SQL Server stand-in "sql 1" to "sql 4" (codes 101 to 104, Error, Warning,
+    ''' Information and Error), "sql delete me" (105, Warning) and "sql clear me" twice (106 and 107,
+    ''' Information).
+    ''' </summary>
+    Public Shared Sub SeedSqlStore()
+        Dim types() As EventLogTypes = {EventLogTypes.Error, EventLogTypes.Warning, EventLogTypes.Information, EventLogTypes.Error, EventLogTypes.Warning, EventLogTypes.Information, EventLogTypes.Information}
+        Dim messages() As String = {"sql 1", "sql 2", "sql 3", "sql 4", "sql delete me", "sql clear me", "sql clear me"}
+        For i As Integer = 0 To messages.Length - 1
+            EventLogger.LogEvent(EventLogger.ExtendedProviderDetails(messages(i), 101 + i, types(i)))
         Next
     End Sub
 

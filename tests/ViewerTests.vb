@@ -64,8 +64,8 @@ Public Class ViewerTests
         Assert.Matches("Events 1 to 10 of 28", Body(_Site.Get(String.Empty, cookie)))
 
         ' A browser without cookies carries the state in the settingsValue field.
-        Dim settingsValue As String = HttpUtility.HtmlDecode(Regex.Match(page, "name=""settingsValue"" type=""hidden"" value=""([^""]+)""").Groups(1).Value)
-        Assert.Matches("Events 11 to 20 of 28", Body(_Site.Post(Nothing, "settingsValue", settingsValue, "pageIndex", "2")))
+        Dim state As String = SettingsValue(page)
+        Assert.Matches("Events 11 to 20 of 28", Body(_Site.Post(Nothing, "settingsValue", state, "pageIndex", "2")))
 
         Dim reset As String = Body(_Site.Post(cookie, "filterReset", "Reset"))
         Assert.Contains("<option value=""25"" selected=""selected"">", reset)
@@ -123,9 +123,31 @@ Public Class ViewerTests
 
         Dim filtered As String = Body(_Site.Post(Nothing, "filterDisplay", "Show", "heartbeat", "on", "startDate", Today(-1), "endDate", Today(0),
                                                  "filterTypes", "1", "filterMatch", "1", "filterText", "clear me"))
-        Dim settingsValue As String = HttpUtility.HtmlDecode(Regex.Match(filtered, "name=""settingsValue"" type=""hidden"" value=""([^""]+)""").Groups(1).Value)
-        Assert.Contains("2 events were deleted from the XML file.", Body(_Site.Post(Nothing, "settingsValue", settingsValue, "listClearItems", "true")))
-        Assert.Contains("There are no events to show.", Body(_Site.Post(Nothing, "settingsValue", settingsValue)))
+        Dim state As String = SettingsValue(filtered)
+        Assert.Contains("2 events were deleted from the XML file.", Body(_Site.Post(Nothing, "settingsValue", state, "listClearItems", "true")))
+        Assert.Contains("There are no events to show.", Body(_Site.Post(Nothing, "settingsValue", state)))
+    End Sub
+
+    <Fact>
+    Public Sub SqlStoreListsShowsExportsAndDeletes()
+        Dim filter() As String = {"filterDisplay", "Show", "logStores", "ToMSSQL", "error", "on", "warning", "on", "info", "on",
+                                  "startDate", Today(-1), "endDate", Today(0), "filterTypes", "5", "filterMatch", "1", "filterText", "sql ",
+                                  "sortTypes", "3", "sortAscending", "on"}
+        Dim page As String = Body(_Site.Post(Nothing, filter))
+        Assert.Equal({101, 102, 103, 104, 105, 106, 107}, Codes(page))
+        Dim state As String = SettingsValue(page)
+        Dim list As XmlDocument = Xml(_Site.Post(Nothing, "settingsValue", state, "listExportItems", "true"))
+        Assert.Equal("7", list.DocumentElement.GetAttribute("items"))
+        Dim id = Function(message As String) list.SelectSingleNode("ExportedLog/EventInformation/BaseEventDetails[EventMessage='" & message & "']/EventID").InnerText
+
+        Assert.Contains("SpotAFault: Error 101, detail code 0, event " & id("sql 1"), Body(_Site.Post(Nothing, "settingsValue", state, "itemDetails", id("sql 1"))))
+        Assert.Equal(id("sql 2"), Xml(_Site.Post(Nothing, "settingsValue", state, "itemExport", id("sql 2"))).SelectSingleNode("EventInformation/BaseEventDetails/EventID").InnerText)
+
+        Assert.Contains("1 event was deleted from the SQL Server.", Body(_Site.Post(Nothing, "settingsValue", state, "itemDelete", id("sql delete me"))))
+        filter(Array.IndexOf(filter, "sql ")) = "sql clear me"
+        Dim clearing As String = SettingsValue(Body(_Site.Post(Nothing, filter)))
+        Assert.Contains("2 events were deleted from the SQL Server.", Body(_Site.Post(Nothing, "settingsValue", clearing, "listClearItems", "true")))
+        Assert.Equal({101, 102, 103, 104}, Codes(Body(_Site.Post(Nothing, "settingsValue", state))))
     End Sub
 
     <Fact>
@@ -162,6 +184,13 @@ Public Class ViewerTests
         Dim doc As New XmlDocument()
         doc.LoadXml(Body(response))
         Return doc
+    End Function
+
+    ''' <summary>
+    ''' The filter state that a page carries for a browser without cookies.
+    ''' </summary>
+    Private Shared Function SettingsValue(ByVal page As String) As String
+        Return HttpUtility.HtmlDecode(Regex.Match(page, "name=""settingsValue"" type=""hidden"" value=""([^""]+)""").Groups(1).Value)
     End Function
 
     ''' <summary>
