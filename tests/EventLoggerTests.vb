@@ -77,6 +77,30 @@ Public Class EventLoggerTests
     End Sub
 
     <Fact>
+    Public Sub MemoryStoreExpires()
+        AspNetSite.Run(AddressOf InSiteMemoryExpiry, "expiry=""-1""", "expiry=""1""")
+    End Sub
+
+    Public Shared Sub InSiteMemoryExpiry()
+        Log("soon gone", 1, EventLogTypes.Information)
+        Assert.Equal({"soon gone"}, Messages(LogTargets.ToMemory))
+        Threading.Thread.Sleep(2500)
+        Assert.Empty(EventCollection.GetBasicInformationFromMemory(Date.UtcNow.AddDays(-1), Date.UtcNow, Nothing))
+    End Sub
+
+    <Fact>
+    Public Sub CustomEventCodesLieInTheCustomRange()
+        Dim data As New Specialized.NameValueCollection()
+        data("RequestedUrl") = "http://localhost/missing"
+        Dim warning As New CustomEvent("Not Found", "System.Web", EventLogTypes.Warning, 404, data)
+        Assert.Equal(100404, warning.EventCode)
+        Assert.Equal(EventLogTypes.Warning, warning.EventType)
+        Dim notice As New CustomEvent("key missing", Nothing, EventLogTypes.Information, 3009, 7)
+        Assert.Equal(103009, notice.EventCode)
+        Assert.Equal(7, notice.EventDetailCode)
+    End Sub
+
+    <Fact>
     Public Sub CorruptLogFileIsBackedUpAndLogStartsAgain()
         AspNetSite.Run(AddressOf InSiteCorruptFile)
     End Sub
