@@ -16,37 +16,16 @@ Friend NotInheritable Class DataManager
     ''' have, are left to the caller.
     ''' </summary>
     Friend Shared Sub InsertEventToLog(ByVal details As BasicEventInformation, ByVal compressedXml As Byte())
-        Using command As SqlCommand = CreateCommand("InsertEvent"), connection As SqlConnection = command.Connection
-            command.Parameters.AddWithValue("@EventID", details.EventID.ToString())
-            command.Parameters.AddWithValue("@ApplicationName", details.ApplicationName)
-            command.Parameters.AddWithValue("@EventCode", details.EventCode)
-            command.Parameters.AddWithValue("@EventDetailCode", details.EventDetailCode)
-            command.Parameters.AddWithValue("@EventMessage", details.EventMessage)
-            command.Parameters.AddWithValue("@EventTime", details.EventTime)
-            command.Parameters.AddWithValue("@EventType", CInt(details.EventType))
-            command.Parameters.AddWithValue("@EventDetails", compressedXml)
-            connection.Open()
-            command.ExecuteNonQuery()
-        End Using
+        Execute("InsertEvent", Nothing, "@EventID", details.EventID.ToString(), "@ApplicationName", details.ApplicationName, _
+                "@EventCode", details.EventCode, "@EventDetailCode", details.EventDetailCode, "@EventMessage", details.EventMessage, _
+                "@EventTime", details.EventTime, "@EventType", CInt(details.EventType), "@EventDetails", compressedXml)
     End Sub
 
     ''' <summary>
     ''' Fills events with the summaries of the events logged from startDate to endDate (UTC).
     ''' </summary>
     Friend Shared Sub SelectEventsFromLog(ByVal startDate As DateTime, ByVal endDate As DateTime, ByVal events As DataTable, ByRef errorInformation As InformationMessage)
-        Try
-            Using command As SqlCommand = CreateCommand("SelectEvents"), connection As SqlConnection = command.Connection
-                command.Parameters.AddWithValue("@StartDate", startDate)
-                command.Parameters.AddWithValue("@EndDate", endDate)
-                Using adapter As New SqlDataAdapter(command)
-                    adapter.Fill(events)
-                End Using
-            End Using
-        Catch ex As SqlException
-            errorInformation = ErrorMessage("ViewerErrorsSQLClientErrors", ex)
-        Catch ex As NullReferenceException
-            errorInformation = ErrorMessage("ViewerErrorsSQLConnectionString", ex)
-        End Try
+        Run("SelectEvents", events, errorInformation, "@StartDate", startDate, "@EndDate", endDate)
     End Sub
 
     ''' <summary>
@@ -56,18 +35,7 @@ Friend NotInheritable Class DataManager
     Friend Shared Function SelectSingleEventDataFromLog(ByVal id As String, ByRef errorInformation As InformationMessage) As DataTable
         Dim eventData As New DataTable
         eventData.Locale = LogSettings.DefaultCulture
-        Try
-            Using command As SqlCommand = CreateCommand("SelectEvent"), connection As SqlConnection = command.Connection
-                command.Parameters.AddWithValue("@EventID", id)
-                Using adapter As New SqlDataAdapter(command)
-                    adapter.Fill(eventData)
-                End Using
-            End Using
-        Catch ex As SqlException
-            errorInformation = ErrorMessage("ViewerErrorsSQLClientErrors", ex)
-        Catch ex As NullReferenceException
-            errorInformation = ErrorMessage("ViewerErrorsSQLConnectionString", ex)
-        End Try
+        Run("SelectEvent", eventData, errorInformation, "@EventID", id)
         Return eventData
     End Function
 
@@ -88,29 +56,47 @@ Friend NotInheritable Class DataManager
     End Function
 
     Friend Shared Function ClearEventsFromLogByIDs(ByVal id As String, ByRef errorInformation As InformationMessage) As Integer
-        Try
-            Using command As SqlCommand = CreateCommand("DeleteEvent"), connection As SqlConnection = command.Connection
-                command.Parameters.AddWithValue("@EventID", id)
-                connection.Open()
-                Return command.ExecuteNonQuery()
-            End Using
-        Catch ex As SqlException
-            errorInformation = ErrorMessage("ViewerErrorsSQLClientErrors", ex)
-        Catch ex As NullReferenceException
-            errorInformation = ErrorMessage("ViewerErrorsSQLConnectionString", ex)
-        End Try
-        Return 0
+        Return Run("DeleteEvent", Nothing, errorInformation, "@EventID", id)
     End Function
 
-    Private Shared Function CreateCommand(ByVal procedure As String) As SqlCommand
+    ''' <summary>
+    ''' Runs a procedure with its parameters given as name, value pairs, and fills table with its
+    ''' result when a table is given. Returns the rows filled or affected.
+    ''' </summary>
+    Private Shared Function Execute(ByVal procedure As String, ByVal table As DataTable, ByVal ParamArray parameters() As Object) As Integer
         Dim connectionString As String = ConfigurationManager.ConnectionStrings(LogSettings.ConnectionStringName).ConnectionString
-        Dim command As New SqlCommand(My.Resources.StoredPorceduresPrefix & procedure, New SqlConnection(connectionString))
-        command.CommandType = CommandType.StoredProcedure
-        Return command
+        Using connection As New SqlConnection(connectionString), command As New SqlCommand(My.Resources.StoredPorceduresPrefix & procedure, connection)
+            command.CommandType = CommandType.StoredProcedure
+            For i As Integer = 0 To parameters.Length - 1 Step 2
+                command.Parameters.AddWithValue(CStr(parameters(i)), parameters(i + 1))
+            Next
+            If table IsNot Nothing Then
+                Using adapter As New SqlDataAdapter(command)
+                    Return adapter.Fill(table)
+                End Using
+            End If
+            connection.Open()
+            Return command.ExecuteNonQuery()
+        End Using
     End Function
 
-    Private Shared Function ErrorMessage(ByVal key As String, ByVal ex As Exception) As InformationMessage
-        Return New InformationMessage(MessageTypes.ErrorMessage, RSManager.GetTextResource(key).Replace("{0}", ex.Message), 0)
+    ''' <summary>
+    ''' Execute, reporting SqlClient errors and a missing connection string through errorInformation.
+    ''' </summary>
+    Private Shared Function Run(ByVal procedure As String, ByVal table As DataTable, ByRef errorInformation As InformationMessage, ByVal ParamArray parameters() As Object) As Integer
+        Dim key As String
+        Dim failure As Exception
+        Try
+            Return Execute(procedure, table, parameters)
+        Catch ex As SqlException
+            key = "ViewerErrorsSQLClientErrors"
+            failure = ex
+        Catch ex As NullReferenceException
+            key = "ViewerErrorsSQLConnectionString"
+            failure = ex
+        End Try
+        errorInformation = New InformationMessage(MessageTypes.ErrorMessage, RSManager.GetTextResource(key).Replace("{0}", failure.Message), 0)
+        Return 0
     End Function
 
 End Class
