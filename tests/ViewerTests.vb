@@ -160,7 +160,7 @@ Public Class ViewerTests
     <Fact>
     Public Sub UnlicensedViewerElsewhereIsRefused()
         AspNetSite.Run(AddressOf InSiteViewerElsewhere, "<Access enabled=""false"" type=""IpRange""", "<Access enabled=""true"" type=""IpRange""",
-                       "198.51.100.1-198.51.100.254", "203.0.113.1-203.0.113.254", "cacheDuration=""60""", "cacheDuration=""0""")
+                       "198.51.100.1-198.51.100.254", "203.0.113.1-203.0.113.254")
     End Sub
 
     Public Shared Sub InSiteViewerElsewhere()
