@@ -15,11 +15,8 @@ Public Class SqlStoreTests
     End Sub
 
     Public Shared Sub InSiteWriteAndRead()
-        EventLogger.LogEvent(EventLogger.ExtendedProviderDetails("disk full", 5, EventLogTypes.Error))
-        Dim queue As New Queue(Of LogQueDetails)
-        queue.Enqueue(EventLogger.ExtendedProviderDetails("queued one", 11, EventLogTypes.Information))
-        queue.Enqueue(EventLogger.ExtendedProviderDetails("queued two", 12, EventLogTypes.Warning))
-        EventLogger.LogFlushedEvents(queue)
+        ' The same event and flushed batch as the e-mail test.
+        MailTests.InSiteSend()
 
         Dim filter As New EventFilter()
         filter.Store = LogTargets.ToMSSQL
