@@ -41,10 +41,13 @@ Friend Class EventCollection
   ''' <summary>
   ''' Gets the date and time (UTC) at which the Events were last retrieved.
   ''' </summary>
-  Friend ReadOnly Property LastUpdated() As DateTime
+  Friend Property LastUpdated() As DateTime
     Get
       Return _LastUpdated
     End Get
+    Set(ByVal value As DateTime)
+      _LastUpdated = value
+    End Set
   End Property
 
 #End Region
@@ -397,8 +400,9 @@ Friend Class EventCollection
         End If
       Next
 
-      ' The file is written once after all removals rather than once per event.
-      Call XmlUtilities.SaveXml(filePath, xml, errorInformation)
+      ' The file is written once after all removals rather than once per event. Nothing counts
+      ' as removed if it cannot be saved.
+      If Not XmlUtilities.SaveXml(filePath, xml, errorInformation) Then value = 0
     Catch ex As XmlException
       ' The message carries the number of nodes removed before the XML error.
       errorInformation = New InformationMessage(MessageTypes.ErrorMessage, _
@@ -466,7 +470,7 @@ Friend Class EventCollection
   ''' <param name="deleteInfo"></param>
   ''' <returns>An Int32 value containing the number of deleted entries.</returns>
   Private Shared Function DeleteSingleEventFromMSSQLDatabase(ByVal id As String, _
-      ByVal deleteInfo As InformationMessage) As Integer
+      ByRef deleteInfo As InformationMessage) As Integer
     Return DataManager.ClearEventsFromLogByIDs(id, deleteInfo)
   End Function
 
@@ -694,6 +698,8 @@ Friend Class EventCollection
     Dim xml As XmlDocument = XmlUtilities.GetXmlFromFile(filePath)
     Dim events As XmlNodeList
     Dim rootElement As XmlElement
+
+    If xml Is Nothing Then Return value
 
     ' Check whether the XML contains Event entries.
     If Not xml.DocumentElement.HasChildNodes Then Return value
@@ -1004,11 +1010,13 @@ Friend Class EventCollection
         ' before the cached earliest date. The one-second step is there because the XML readers
         ' include both ends of a range. For example, a cached start of 10:00:00 and a request for
         ' 09:00:00 reads 09:00:00 to 09:59:59. Events newer than the cached load are not read
-        ' here, so they appear only after the cache entry expires or is cleared.
+        ' here, so they appear only after the cache entry expires or is cleared. The span is
+        ' appended to a copy, so the cached list changes only through the Insert below.
+        Dim extended As New EventList()
+        extended.AddRange(events)
+        events = extended
         Select Case _Filter.Store
           Case LogTargets.ToMSSQL
-            ' AddRange appends to the instance held in the cache, so the cached list grows even
-            ' before the Insert below.
             events.AddRange(GetBasicInformationFromMSSQLDatabase(earliestDate, inputDate, errorInformation))
           Case LogTargets.ToFile
             events.AddRange(GetBasicInformationFromXmlFile(earliestDate, inputDate, errorInformation))
@@ -1019,7 +1027,7 @@ Friend Class EventCollection
         ' Process only if an error was not encountered.
         If errorInformation Is Nothing Then
           ' EarliestDate moves back only when errorInformation is still Nothing. That holds only
-          ' if callers pass Nothing in; any message already present blocks the update.
+          ' if callers pass Nothing in; any message already present leaves the cached list as it was.
           events.EarliestDate = earliestDate
           
           ' Reinserting resets the absolute expiry to EventViewerCacheDuration seconds from now;

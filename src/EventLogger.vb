@@ -8,6 +8,9 @@ Imports System.Web
 Imports System.Net.Mail
 
 Friend NotInheritable Class EventLogger
+  ' Taken by the file and memory stores, which change one cached document in place.
+  Private Shared ReadOnly _StoreLock As New Object()
+
   Private Sub New()
     'this class is for static methods only
   End Sub
@@ -346,96 +349,100 @@ Friend NotInheritable Class EventLogger
   End Sub
 
   Private Shared Sub LogToXml(ByVal details As List(Of LogQueDetails))
-    Dim path As String = Helper.PathInfo(PathInfoTypes.LogFile)
-    Dim xmlDocument As XmlDocument = XmlUtilities.GetXmlFromFile(path)
-    ' If the log file cannot be loaded, the batch is skipped, with nothing written and no error
-    ' raised.
-    If xmlDocument Is Nothing Then Exit Sub
+    SyncLock _StoreLock
+      Dim path As String = Helper.PathInfo(PathInfoTypes.LogFile)
+      Dim xmlDocument As XmlDocument = XmlUtilities.GetXmlFromFile(path)
+      ' If the log file cannot be loaded, the batch is skipped, with nothing written and no error
+      ' raised.
+      If xmlDocument Is Nothing Then Exit Sub
 
-    'limit errors to the last X items
-    Dim errorNodes As XmlElement = xmlDocument.DocumentElement
-    For Each evt As LogQueDetails In details
-      Dim newNode As XmlElement = xmlDocument.CreateElement(evt.XmlDetails.DocumentElement.Name)
-      Dim baseDetailsNode As XmlElement = xmlDocument.CreateElement("BaseEventDetails")
-      baseDetailsNode.InnerXml = BasicEventXml(baseDetailsNode, evt.BasicDetails).InnerXml
-      newNode.AppendChild(baseDetailsNode)
-      Dim completeEventNode As XmlElement = xmlDocument.CreateElement("CompleteEventDetails")
-      Dim compressedXml As Byte() = CompressFromString(evt.XmlDetails.DocumentElement.InnerXml)
-      ' Full details are stored as Base64 of the deflated root InnerXml, the same bytes that are
-      ' written to SQL.
-      completeEventNode.InnerXml = Convert.ToBase64String(compressedXml)
-      newNode.AppendChild(completeEventNode)
-      ' Prepending keeps the newest entry at the top, so trimming from the last child drops the
-      ' oldest entries.
-      errorNodes.PrependChild(newNode)
-    Next
+      'limit errors to the last X items
+      Dim errorNodes As XmlElement = xmlDocument.DocumentElement
+      For Each evt As LogQueDetails In details
+        Dim newNode As XmlElement = xmlDocument.CreateElement(evt.XmlDetails.DocumentElement.Name)
+        Dim baseDetailsNode As XmlElement = xmlDocument.CreateElement("BaseEventDetails")
+        baseDetailsNode.InnerXml = BasicEventXml(baseDetailsNode, evt.BasicDetails).InnerXml
+        newNode.AppendChild(baseDetailsNode)
+        Dim completeEventNode As XmlElement = xmlDocument.CreateElement("CompleteEventDetails")
+        Dim compressedXml As Byte() = CompressFromString(evt.XmlDetails.DocumentElement.InnerXml)
+        ' Full details are stored as Base64 of the deflated root InnerXml, the same bytes that are
+        ' written to SQL.
+        completeEventNode.InnerXml = Convert.ToBase64String(compressedXml)
+        newNode.AppendChild(completeEventNode)
+        ' Prepending keeps the newest entry at the top, so trimming from the last child drops the
+        ' oldest entries.
+        errorNodes.PrependChild(newNode)
+      Next
 
-    'trim the totals down so they do not go over the needed amount
-    Dim maxItems As Integer = 500
-    ' 500 applies only when no file target is configured. A MaxItems of 0 or less removes every
-    ' entry.
-    Dim target As LogTarget = LogSettings.EventLogTargets.Find( _
-      Function(p As LogTarget) p.Target = LogTargets.ToFile)
-    If target IsNot Nothing Then maxItems = target.MaxItems
-    Dim totalNodes As Integer = errorNodes.ChildNodes.Count
-    While totalNodes > maxItems
-      errorNodes.RemoveChild(errorNodes.LastChild)
-      totalNodes = errorNodes.ChildNodes.Count
-    End While
+      'trim the totals down so they do not go over the needed amount
+      Dim maxItems As Integer = 500
+      ' 500 applies only when no file target is configured. A MaxItems of 0 or less removes every
+      ' entry.
+      Dim target As LogTarget = LogSettings.EventLogTargets.Find( _
+        Function(p As LogTarget) p.Target = LogTargets.ToFile)
+      If target IsNot Nothing Then maxItems = target.MaxItems
+      Dim totalNodes As Integer = errorNodes.ChildNodes.Count
+      While totalNodes > maxItems
+        errorNodes.RemoveChild(errorNodes.LastChild)
+        totalNodes = errorNodes.ChildNodes.Count
+      End While
 
-    XmlUtilities.SaveXml(path, xmlDocument)
+      XmlUtilities.SaveXml(path, xmlDocument)
+    End SyncLock
   End Sub
 
   Friend Shared Sub LogToMemoryXml(ByVal details As List(Of LogQueDetails), ByVal expiry As Integer)
-    Dim key As String = My.Resources.EventXmlMemoryCacheName
-    Dim xmlDocument As XmlDocument = Nothing
-    ' The cached document is modified in place and then reinserted under the same key.
-    If HttpRuntime.Cache(key) IsNot Nothing Then
-      Try : xmlDocument = DirectCast(HttpRuntime.Cache(key), XmlDocument)
-      Catch e As XmlException
+    SyncLock _StoreLock
+      Dim key As String = My.Resources.EventXmlMemoryCacheName
+      Dim xmlDocument As XmlDocument = Nothing
+      ' The cached document is modified in place and then reinserted under the same key.
+      If HttpRuntime.Cache(key) IsNot Nothing Then
+        Try : xmlDocument = DirectCast(HttpRuntime.Cache(key), XmlDocument)
+        Catch e As XmlException
+          xmlDocument = XmlUtilities.CreateXmlDocument(True, "EventLog")
+        End Try
+      Else
         xmlDocument = XmlUtilities.CreateXmlDocument(True, "EventLog")
-      End Try
-    Else
-      xmlDocument = XmlUtilities.CreateXmlDocument(True, "EventLog")
-    End If
+      End If
 
-    'limit errors to the last X items
-    Dim errorNodes As XmlElement = xmlDocument.DocumentElement
-    For Each evt As LogQueDetails In details
-      Dim newNode As XmlElement = xmlDocument.CreateElement(evt.XmlDetails.DocumentElement.Name)
-      Dim baseDetailsNode As XmlElement = xmlDocument.CreateElement("BaseEventDetails")
-      baseDetailsNode.InnerXml = BasicEventXml(baseDetailsNode, evt.BasicDetails).InnerXml
-      newNode.AppendChild(baseDetailsNode)
-      Dim completeEventNode As XmlElement = xmlDocument.CreateElement("CompleteEventDetails")
-      Dim compressedXml As Byte() = CompressFromString(evt.XmlDetails.DocumentElement.InnerXml)
-      completeEventNode.InnerXml = Convert.ToBase64String(compressedXml)
-      newNode.AppendChild(completeEventNode)
-      errorNodes.PrependChild(newNode)
-    Next
+      'limit errors to the last X items
+      Dim errorNodes As XmlElement = xmlDocument.DocumentElement
+      For Each evt As LogQueDetails In details
+        Dim newNode As XmlElement = xmlDocument.CreateElement(evt.XmlDetails.DocumentElement.Name)
+        Dim baseDetailsNode As XmlElement = xmlDocument.CreateElement("BaseEventDetails")
+        baseDetailsNode.InnerXml = BasicEventXml(baseDetailsNode, evt.BasicDetails).InnerXml
+        newNode.AppendChild(baseDetailsNode)
+        Dim completeEventNode As XmlElement = xmlDocument.CreateElement("CompleteEventDetails")
+        Dim compressedXml As Byte() = CompressFromString(evt.XmlDetails.DocumentElement.InnerXml)
+        completeEventNode.InnerXml = Convert.ToBase64String(compressedXml)
+        newNode.AppendChild(completeEventNode)
+        errorNodes.PrependChild(newNode)
+      Next
 
-    'trim the totals down so they do not go over the needed amount
-    Dim maxItems As Integer = 50
-    ' 50 applies only when no memory target is configured.
-    Dim target As LogTarget = LogSettings.EventLogTargets.Find( _
-      Function(p As LogTarget) p.Target = LogTargets.ToMemory)
-    If target IsNot Nothing Then maxItems = target.MaxItems
-    Dim totalNodes As Integer = errorNodes.ChildNodes.Count
-    While totalNodes > maxItems
-      errorNodes.RemoveChild(errorNodes.LastChild)
-      totalNodes = errorNodes.ChildNodes.Count
-    End While
+      'trim the totals down so they do not go over the needed amount
+      Dim maxItems As Integer = 50
+      ' 50 applies only when no memory target is configured.
+      Dim target As LogTarget = LogSettings.EventLogTargets.Find( _
+        Function(p As LogTarget) p.Target = LogTargets.ToMemory)
+      If target IsNot Nothing Then maxItems = target.MaxItems
+      Dim totalNodes As Integer = errorNodes.ChildNodes.Count
+      While totalNodes > maxItems
+        errorNodes.RemoveChild(errorNodes.LastChild)
+        totalNodes = errorNodes.ChildNodes.Count
+      End While
 
-    If xmlDocument IsNot Nothing Then
-      Select Case expiry
-        ' -1 means no absolute expiry. Any other value is seconds from now, so 300 expires five
-        ' minutes after this write. Each write reinserts the document, which restarts the expiry
-        ' from the latest event, and the whole history then expires together.
-        Case Is = -1
-          HttpRuntime.Cache.Insert(key, xmlDocument, Nothing, Date.MaxValue, TimeSpan.Zero)
-        Case Else
-          HttpRuntime.Cache.Insert(key, xmlDocument, Nothing, Now.AddSeconds(expiry), TimeSpan.Zero)
-      End Select
-    End If
+      If xmlDocument IsNot Nothing Then
+        Select Case expiry
+          ' -1 means no absolute expiry. Any other value is seconds from now, so 300 expires five
+          ' minutes after this write. Each write reinserts the document, which restarts the expiry
+          ' from the latest event, and the whole history then expires together.
+          Case Is = -1
+            HttpRuntime.Cache.Insert(key, xmlDocument, Nothing, Date.MaxValue, TimeSpan.Zero)
+          Case Else
+            HttpRuntime.Cache.Insert(key, xmlDocument, Nothing, Now.AddSeconds(expiry), TimeSpan.Zero)
+        End Select
+      End If
+    End SyncLock
   End Sub
 
   ''' <summary>

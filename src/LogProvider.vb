@@ -14,7 +14,9 @@ Public NotInheritable Class LogProvider
   Private _EventBuffer As New Queue(Of LogQueDetails)
 
   Public Overrides Sub Flush()
-    EventLogger.LogFlushedEvents(_EventBuffer)
+    SyncLock _EventBuffer
+      EventLogger.LogFlushedEvents(_EventBuffer)
+    End SyncLock
   End Sub
   Public Overrides Sub Initialize(ByVal name As String, ByVal config As System.Collections.Specialized.NameValueCollection)
     MyBase.Initialize(name, config)
@@ -34,7 +36,10 @@ Public NotInheritable Class LogProvider
     ' buffer policy triggers ProcessEventFlush. The framework decides when flushes run; this queue
     ' holds the detail built here.
     If Me.UseBuffering Then
-      _EventBuffer.Enqueue(objQue)
+      ' Requests enqueue while the framework's flush thread drains, so both take the queue's lock.
+      SyncLock _EventBuffer
+        _EventBuffer.Enqueue(objQue)
+      End SyncLock
       'Buffer limit reached. Flush everything.
       MyBase.ProcessEvent(eventRaised)
     Else
@@ -44,7 +49,9 @@ Public NotInheritable Class LogProvider
   End Sub
   Public Overrides Sub ProcessEventFlush(ByVal flushInfo As System.Web.Management.WebEventBufferFlushInfo)
     ' The discarded count lets the logger report events that the framework buffer dropped.
-    EventLogger.LogFlushedEvents(_EventBuffer, flushInfo.EventsDiscardedSinceLastNotification)
+    SyncLock _EventBuffer
+      EventLogger.LogFlushedEvents(_EventBuffer, flushInfo.EventsDiscardedSinceLastNotification)
+    End SyncLock
   End Sub
   Public Overrides Sub Shutdown()
     ' Flushes the buffer so queued items are written before the provider is unloaded.

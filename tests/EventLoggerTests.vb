@@ -37,6 +37,21 @@ Public Class EventLoggerTests
     End Sub
 
     <Fact>
+    Public Sub ConcurrentLoggingKeepsEveryEvent()
+        AspNetSite.Run(AddressOf InSiteConcurrentLogging, "maxItems=""50""", "maxItems=""100""")
+    End Sub
+
+    Public Shared Sub InSiteConcurrentLogging()
+        Dim context As Web.HttpContext = Web.HttpContext.Current
+        Threading.Tasks.Parallel.For(0, 100, Sub(i)
+                                                 Web.HttpContext.Current = context
+                                                 Log("event " & i, i, EventLogTypes.Information)
+                                             End Sub)
+        Assert.Equal(100, Messages(LogTargets.ToFile).Distinct().Count())
+        Assert.Equal(100, Messages(LogTargets.ToMemory).Distinct().Count())
+    End Sub
+
+    <Fact>
     Public Sub FlushedEventsAreLoggedWithDroppedEventsWarning()
         AspNetSite.Run(AddressOf InSiteFlush)
     End Sub
@@ -116,7 +131,7 @@ Public Class EventLoggerTests
 
     <Fact>
     Public Sub EventCollectionFiltersAndSorts()
-        AspNetSite.Run(AddressOf InSiteFilterAndSort)
+        AspNetSite.Run(AddressOf InSiteFilterAndSort, "cacheDuration=""0""", "cacheDuration=""300""")
     End Sub
 
     Public Shared Sub InSiteFilterAndSort()
@@ -147,6 +162,15 @@ Public Class EventLoggerTests
 
         filter.EarliestDate = Date.UtcNow.AddMinutes(1)
         Assert.Empty(events.FilteredEvents(Nothing))
+
+        ' The cached list is extended to an earlier date once, even when a message is already set.
+        Threading.Thread.Sleep(1100)
+        events.ClearFromCache()
+        filter.EarliestDate = Date.UtcNow
+        Assert.Empty(events.FilteredEvents(Nothing))
+        filter.EarliestDate = Date.UtcNow.AddDays(-1)
+        Assert.Equal(2, events.FilteredEvents(New InformationMessage(MessageTypes.InformationMessage, "shown before", 0)).Count)
+        Assert.Equal(2, events.FilteredEvents(Nothing).Count)
     End Sub
 
     <Fact>
