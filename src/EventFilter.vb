@@ -234,14 +234,15 @@ Class EventFilter
         builder.Append(XmlConvert.ToString(Me._LastUpdated, XmlDateTimeSerializationMode.Utc) & ",")
         builder.Append(Me._PageIndex & ",")
         builder.Append(Me._RenderFilters & ",")
-        builder.Append(Me._SearchString & ",")
+        ' The two texts are escaped, so a comma in them does not split the field.
+        builder.Append(Uri.EscapeDataString(Me._SearchString) & ",")
         builder.Append(Me._SortAscending & ",")
         ' Enums are written as their numbers, and Enum.Parse in SetValues accepts that numeric
         ' text.
         builder.Append(CInt(Me._SortBy) & ",")
         builder.Append(XmlConvert.ToString(Me._EarliestDate, XmlDateTimeSerializationMode.Utc) & ",")
         builder.Append(CInt(Me._Store) & ",")
-        builder.Append(Me._StoreName & ",")
+        builder.Append(Uri.EscapeDataString(Me._StoreName) & ",")
         builder.Append(CInt(Me._TextOption) & ",")
         builder.Append(Me._Warnings & ",")
         builder.Append(Me._IsRegex & ",")
@@ -286,7 +287,12 @@ Class EventFilter
         Dim theVal As String
         Dim theBytes() As Byte
 
-        theBytes = System.Convert.FromBase64String(cookieVal)
+        Try
+            theBytes = System.Convert.FromBase64String(cookieVal)
+        Catch ex As System.FormatException
+            SetDefaultValues()
+            Return
+        End Try
         theVal = System.Text.Encoding.UTF8.GetString(theBytes)
         values = theVal.Split(","c)
         ' A field count other than 19 restores every default instead of reading some of the
@@ -307,12 +313,12 @@ Class EventFilter
             Me._LastUpdated = System.Xml.XmlConvert.ToDateTime(values(5), XmlDateTimeSerializationMode.Utc)
             Me._PageIndex = Integer.Parse(values(6), LogSettings.DefaultCulture)
             Me._RenderFilters = Boolean.Parse(values(7))
-            Me._SearchString = values(8)
+            Me._SearchString = Uri.UnescapeDataString(values(8))
             Me._SortAscending = Boolean.Parse(values(9))
             Me._SortBy = CType([Enum].Parse(GetType(EventSortOption), values(10)), EventSortOption)
             Me._EarliestDate = System.Xml.XmlConvert.ToDateTime(values(11), XmlDateTimeSerializationMode.Utc)
             Me._Store = CType([Enum].Parse(GetType(LogTargets), values(12)), LogTargets)
-            Me._StoreName = values(13)
+            Me._StoreName = Uri.UnescapeDataString(values(13))
             Me._TextOption = CType([Enum].Parse(GetType(TextFilterOptions), values(14)), TextFilterOptions)
             Me._Warnings = Boolean.Parse(values(15))
             Me._IsRegex = Boolean.Parse(values(16))

@@ -26,7 +26,8 @@ Public NotInheritable Class EventViewer : Implements System.Web.IHttpHandler
     Private _StartProcessPage As Date
     Friend ReadOnly Property IsReusable() As Boolean Implements IHttpHandler.IsReusable
         Get
-            Return True
+            ' The fields above hold one request's state, so each request needs its own handler.
+            Return False
         End Get
     End Property
 
@@ -71,7 +72,7 @@ Public NotInheritable Class EventViewer : Implements System.Web.IHttpHandler
             End If
         End If
         ' Ensure proxies do not serve encoding preferences incorrectly
-        response.AppendHeader("Vary", "Content-Encoding")
+        response.AppendHeader("Vary", "Accept-Encoding")
     End Sub
 
     Private Shared Sub GetRssFeed(ByVal context As HttpContext, ByVal items As Int16, ByVal viewer As ViewerAccess)
@@ -158,7 +159,7 @@ Public NotInheritable Class EventViewer : Implements System.Web.IHttpHandler
                 headerSummaryTooltip = RSManager.GetTextResource("EventViewInformationSummary").Replace("{0}", _Filter.StoreName)
                 headerSummaryTooltip = headerSummaryTooltip.Replace("{1}", UtcToDisplayDate(_EventCollection.LastUpdated()).ToString("T", LogSettings.DefaultCulture))
                 headerSummaryTooltip = headerSummaryTooltip.Replace("{2}", UtcToDisplayDate(_Filter.EarliestDate).ToString("d", LogSettings.DefaultCulture))
-                headerSummaryTooltip = headerSummaryTooltip.Replace("{3}", _Filter.LatestDate.ToString("d", LogSettings.DefaultCulture))
+                headerSummaryTooltip = headerSummaryTooltip.Replace("{3}", UtcToDisplayDate(_Filter.LatestDate).AddDays(-1).ToString("d", LogSettings.DefaultCulture))
                 headerSummaryTooltip = headerSummaryTooltip.Replace("{4}", UtcOffsetText())
             Else
                 ' Show details of specific item in current view
@@ -504,13 +505,12 @@ Public NotInheritable Class EventViewer : Implements System.Web.IHttpHandler
 
     Private Sub LoadEventCollection()
         Dim key As String = My.Resources.EventCollectionCacheName & _Filter.Store.ToString
-        If HttpRuntime.Cache(key) Is Nothing Then
-            _EventCollection = New EventCollection(_Filter)
-            HttpRuntime.Cache.Insert(key, _EventCollection, Nothing, Date.Now.AddSeconds(ViewerSettings.EventViewerCacheDuration), System.TimeSpan.Zero)
-        Else
-            _EventCollection = CType(HttpRuntime.Cache(key), EventCollection)
-            _EventCollection.Filter = _Filter
-        End If
+        Dim cached As EventCollection = CType(HttpRuntime.Cache(key), EventCollection)
+        ' Each request gets a collection of its own with this request's filter. It takes over the
+        ' cached one's LastUpdated and replaces it in the cache, so a full load it makes is kept.
+        _EventCollection = New EventCollection(_Filter)
+        If cached IsNot Nothing Then _EventCollection.LastUpdated = cached.LastUpdated
+        HttpRuntime.Cache.Insert(key, _EventCollection, Nothing, Date.Now.AddSeconds(ViewerSettings.EventViewerCacheDuration), System.TimeSpan.Zero)
         _Filter.LastUpdated = _EventCollection.LastUpdated
     End Sub
 
@@ -1075,7 +1075,7 @@ Public NotInheritable Class EventViewer : Implements System.Web.IHttpHandler
         ' Array code should be left to right. Option values represent the array index in a 1 based (not 0) system.
         sortTypes = New String() {"None", RSManager.GetTextResource("FriendlyNameAppName"), RSManager.GetTextResource("FriendlyNameEventTime"), RSManager.GetTextResource("FriendlyNameEventCode"), RSManager.GetTextResource("FriendlyNameEventDetailCode"), RSManager.GetTextResource("FriendlyNameEventType"), RSManager.GetTextResource("FriendlyNameEventMessage")}
 
-        For itemSortCount = 1 To 5
+        For itemSortCount = 1 To sortTypes.Length - 1
             ' Optional items
             writer.AddAttribute("value", itemSortCount.ToString(LogSettings.DefaultCulture))
             If itemSortCount = _Filter.SortBy Then
@@ -1189,7 +1189,7 @@ Public NotInheritable Class EventViewer : Implements System.Web.IHttpHandler
         Dim intCount As Int32
         strItemCount = form("itemCount")
         If strItemCount IsNot Nothing Then
-            If Int32.TryParse(strItemCount, intCount) Then
+            If Int32.TryParse(strItemCount, intCount) AndAlso intCount > 0 Then
                 _Filter.ItemsPerPage() = intCount
                 _Filter.PageIndex = 0
             End If

@@ -45,6 +45,10 @@ Public Class ViewerTests
         page = Body(_Site.Post(Nothing, "filterDisplay", "Show", "error", "on", "warning", "on", "info", "on",
                                "startDate", Today(-1), "endDate", Today(0), "filterText", "event 2"))
         Assert.Matches("Events 1 to 10 of 10", page)
+
+        ' An item count below one is not taken.
+        Assert.Matches("Events 1 to 25 of", Body(_Site.Post(Nothing, "filterDisplay", "Show", "itemCount", "0", "error", "on", "warning", "on", "info", "on",
+                                                           "startDate", Today(-1), "endDate", Today(0))))
     End Sub
 
     <Fact>
@@ -58,7 +62,7 @@ Public Class ViewerTests
     Public Sub FilterStateIsKeptInCookieOrSettingsValueAndReset()
         Dim response As HttpResponseMessage = _Site.Post(Nothing, "filterDisplay", "Show", "itemCount", "10",
                                                          "error", "on", "warning", "on", "info", "on", "startDate", Today(-1), "endDate", Today(0))
-        Dim cookie As String = Regex.Match(String.Join(";", response.Headers.GetValues("Set-Cookie")), "SpotAFaultFilter=([^;]+)").Groups(1).Value
+        Dim cookie As String = FilterCookie(response)
         Dim page As String = Body(response)
         Assert.Matches("Events 1 to 10 of 28", page)
         Assert.Matches("Events 1 to 10 of 28", Body(_Site.Get(String.Empty, cookie)))
@@ -70,13 +74,29 @@ Public Class ViewerTests
         Dim reset As String = Body(_Site.Post(cookie, "filterReset", "Reset"))
         Assert.Contains("<option value=""25"" selected=""selected"">", reset)
         Assert.Matches("Events 1 to 25 of", reset)
+
+        ' A search text with a comma is kept; a damaged cookie gives the default filter.
+        Dim comma As String = FilterCookie(_Site.Post(Nothing, "filterDisplay", "Show", "error", "on", "startDate", Today(-1), "endDate", Today(0),
+                                                      "filterTypes", "5", "filterMatch", "1", "filterText", "event 1, or"))
+        Assert.Contains("There are no events to show.", Body(_Site.Get(String.Empty, comma)))
+        Assert.Matches("Events 1 to 25 of", Body(_Site.Get(String.Empty, "not*base64")))
+    End Sub
+
+    <Fact>
+    Public Sub ConcurrentViewersKeepTheirOwnFilters()
+        Dim errors As String = FilterCookie(_Site.Post(Nothing, "filterDisplay", "Show", "error", "on", "startDate", Today(-1), "endDate", Today(0)))
+        Dim warnings As String = FilterCookie(_Site.Post(Nothing, "filterDisplay", "Show", "warning", "on", "startDate", Today(-1), "endDate", Today(0)))
+        Threading.Tasks.Parallel.For(0, 60, Sub(i)
+                                                Dim page As String = Body(_Site.Get(String.Empty, If(i Mod 2 = 0, errors, warnings)))
+                                                Assert.DoesNotContain(If(i Mod 2 = 0, "warning_itemheader", "error_itemheader"), page)
+                                            End Sub)
     End Sub
 
     <Fact>
     Public Sub FilterPanelShowsAndHides()
         Dim response As HttpResponseMessage = _Site.Post(Nothing, "filterView", String.Empty)
         Assert.Contains("id=""filterContainer""", Body(response))
-        Dim cookie As String = Regex.Match(String.Join(";", response.Headers.GetValues("Set-Cookie")), "SpotAFaultFilter=([^;]+)").Groups(1).Value
+        Dim cookie As String = FilterCookie(response)
         Assert.DoesNotContain("id=""filterContainer""", Body(_Site.Post(cookie, "filterView", String.Empty)))
     End Sub
 
@@ -184,6 +204,10 @@ Public Class ViewerTests
         Dim doc As New XmlDocument()
         doc.LoadXml(Body(response))
         Return doc
+    End Function
+
+    Private Shared Function FilterCookie(ByVal response As HttpResponseMessage) As String
+        Return Regex.Match(String.Join(";", response.Headers.GetValues("Set-Cookie")), "SpotAFaultFilter=([^;]+)").Groups(1).Value
     End Function
 
     ''' <summary>
