@@ -334,7 +334,6 @@ WriteResults:
             selectResult = RSManager.GetInfoPageResource("PageInfoSelectTestPassed").Replace("{0}", CInt(retrieveSingleDurantion.Subtract(testExecutionTime).TotalMilliseconds)).Replace("{1}", retrieveDuration)
         Else
             selectResult = RSManager.GetInfoPageResource("PageInfoAccessTestFailed").Replace("{0}", infoObtainCode.MessageString)
-            GoTo WriteResults
         End If
         ' This is reset so that a message left by the selects is not read as a delete failure.
         infoObtainCode = Nothing

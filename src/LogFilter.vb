@@ -46,13 +46,13 @@ Friend NotInheritable Class LogFilter
     For Each letter In options.ToCharArray()
       Select Case letter
         Case "i"c 'ignore case
-          _RegexOptions += RegexOptions.IgnoreCase
+          _RegexOptions = _RegexOptions Or RegexOptions.IgnoreCase
         Case "m"c 'multi line
-          _RegexOptions += RegexOptions.Multiline
+          _RegexOptions = _RegexOptions Or RegexOptions.Multiline
         Case "s"c 'single line
-          _RegexOptions += RegexOptions.Singleline
+          _RegexOptions = _RegexOptions Or RegexOptions.Singleline
         Case "x"c 'ignore whitespace (code comments)
-          _RegexOptions += RegexOptions.IgnorePatternWhitespace
+          _RegexOptions = _RegexOptions Or RegexOptions.IgnorePatternWhitespace
       End Select
     Next
   End Sub

@@ -501,10 +501,10 @@ Friend NotInheritable Class RSManager
                         If [Enum].IsDefined(GetType(EventLogDetail), sType) Then
                             Dim eld As EventLogDetail = CType([Enum].Parse(GetType(EventLogDetail), sType), EventLogDetail)
                             ' Each enabled detail whose name is an EventLogDetail member adds
-                            ' its value to the running total, which starts from NoDetails.
+                            ' its flags to the running total, which starts from NoDetails.
                             ' Details with a missing or non-boolean enabled attribute are
                             ' ignored.
-                            detail += eld
+                            detail = detail Or eld
                         End If
                     End If
                 End If

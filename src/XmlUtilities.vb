@@ -233,11 +233,11 @@ Friend NotInheritable Class XmlUtilities
         End Try
 
         ' MembershipUserName is written only for authenticated requests. It falls back to the
-        ' NotAvailable text when the membership lookup rejects the name.
+        ' NotAvailable text when the membership lookup rejects the name or finds no user.
         If request.IsAuthenticated Then
             Try
                 Dim user As MembershipUser = Membership.GetUser()
-                SetElementValue(xe, "MembershipUserName", user.UserName)
+                SetElementValue(xe, "MembershipUserName", If(user IsNot Nothing, user.UserName, My.Resources.NotAvailable))
             Catch ex As ArgumentException
                 'for the odd instance when the request is Authenticated but has no user name.
                 ' Just report that we do not have a user name
@@ -428,8 +428,10 @@ Friend NotInheritable Class XmlUtilities
         ' With no resolver, external DTDs and entities in the log file are not fetched.
         xmlDoc.XmlResolver = Nothing
 
+        ' The cache is read once, so an entry dropped after this line cannot give Nothing.
+        Dim cachedDoc As XmlDocument = CType(HttpRuntime.Cache(fileCacheName), XmlDocument)
         'only load if not yet in cache
-        If HttpRuntime.Cache(fileCacheName) Is Nothing Then
+        If cachedDoc Is Nothing Then
             'pause thread 30 milliseconds and try to open again; 
             'this handles the case of the file being written into
             For i As Integer = 0 To OpenFileIterations
@@ -456,7 +458,7 @@ Friend NotInheritable Class XmlUtilities
                 End Try
             Next i
         Else
-            xmlDoc = CType(HttpRuntime.Cache(fileCacheName), XmlDocument)
+            xmlDoc = cachedDoc
         End If
 
         'return cached file
@@ -465,6 +467,7 @@ Friend NotInheritable Class XmlUtilities
 
     ''' <summary>
     ''' Copies the log into a timestamped backup with a note inserted, then deletes the original.
+    ''' The original stays when the backup cannot be written.
     ''' Returns False when there is no log file or the write fails.
     ''' </summary>
     Private Shared Function BackUpLogFile() As Boolean
@@ -488,13 +491,10 @@ Friend NotInheritable Class XmlUtilities
                 sr.Close()
             End Using
 
-            'Delete logFile
-            logFileInFo.Delete()
-
             'Create back up log file and write from stringbuilder
             Dim logFileBackUp As String = Helper.PathInfo(PathInfoTypes.BackUpFile).Replace("{0}", DateTime.UtcNow.ToString("yyyy-MM-dd HH.mm.ss UTC", LogSettings.DefaultCulture))
-            ' The original is deleted before this write, so the next load finds no file and starts
-            ' a fresh log. The timestamp uses dots because colons are not allowed in Windows file
+            ' The original is deleted only after this write, so the next load finds no file and
+            ' starts a fresh log. The timestamp uses dots because colons are not allowed in Windows file
             ' names. It has one-second precision, so a second backup in the same second overwrites
             ' the first.
             Using sw As New StreamWriter(logFileBackUp)
@@ -503,6 +503,8 @@ Friend NotInheritable Class XmlUtilities
                     sw.Write(sb.ToString())
                     sw.Flush()
                     sw.Close()
+                    'Delete logFile
+                    logFileInFo.Delete()
                     Return True
                 Catch ex As IO.IOException
                     Return False
