@@ -1027,7 +1027,8 @@ Friend Class EventCollection
         ' Process only if an error was not encountered.
         If errorInformation Is Nothing Then
           ' EarliestDate moves back only when errorInformation is still Nothing. That holds only
-          ' if callers pass Nothing in; any message already present leaves the cached list as it was.
+          ' if callers pass Nothing in; any message already present leaves the cached list as it
+          ' was.
           events.EarliestDate = earliestDate
           
           ' Reinserting resets the absolute expiry to EventViewerCacheDuration seconds from now;

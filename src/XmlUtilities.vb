@@ -494,9 +494,9 @@ Friend NotInheritable Class XmlUtilities
             'Create back up log file and write from stringbuilder
             Dim logFileBackUp As String = Helper.PathInfo(PathInfoTypes.BackUpFile).Replace("{0}", DateTime.UtcNow.ToString("yyyy-MM-dd HH.mm.ss UTC", LogSettings.DefaultCulture))
             ' The original is deleted only after this write, so the next load finds no file and
-            ' starts a fresh log. The timestamp uses dots because colons are not allowed in Windows file
-            ' names. It has one-second precision, so a second backup in the same second overwrites
-            ' the first.
+            ' starts a fresh log. The timestamp uses dots because colons are not allowed in Windows
+            ' file names. It has one-second precision, so a second backup in the same second
+            ' overwrites the first.
             Using sw As New StreamWriter(logFileBackUp)
                 Try
                     'Write to new file
