@@ -1,10 +1,9 @@
 Imports System.Web
 Imports System.Collections.Specialized
+Imports System.Web.Management
 
 Public NotInheritable Class Classic4XXEventsModule
     Implements IHttpModule
-
-    Private Const ExtendedBase As Integer = 100000
 
     Public Sub Dispose() Implements IHttpModule.Dispose
     End Sub
@@ -28,7 +27,7 @@ Public NotInheritable Class Classic4XXEventsModule
                 ' event has not been logged, it is impossible to know whether IIS is configured to hide custom errors
                 HttpContext.Current.Response.TrySkipIisCustomErrors = True
                 ' possible event ID range from 100,400 to 100,499
-                Dim extendedCode = ExtendedBase + code
+                Dim extendedCode = WebEventCodes.WebExtendedBase + code
                 Dim requestedUrl = Helper.CurrentRequest.Url.OriginalString
                 collection = New NameValueCollection
                 collection("RequestedUrl") = requestedUrl

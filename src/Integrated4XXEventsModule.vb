@@ -1,10 +1,9 @@
 Imports System.Web
 Imports System.Collections.Specialized
+Imports System.Web.Management
 
 Public NotInheritable Class Integrated4XXEventsModule
     Implements IHttpModule
-
-    Private Const ExtendedBase As Integer = 100000
 
     Public Sub Dispose() Implements IHttpModule.Dispose
     End Sub
@@ -22,7 +21,7 @@ Public NotInheritable Class Integrated4XXEventsModule
         If code < 500 AndAlso code > 399 Then
             ' event has been logged by IIS
             context.Response.TrySkipIisCustomErrors = True
-            Dim extendedCode = ExtendedBase + code
+            Dim extendedCode = WebEventCodes.WebExtendedBase + code
             Dim requestedUrl = Helper.CurrentRequest.Url.OriginalString
             collection = New NameValueCollection
             collection("RequestedUrl") = requestedUrl

@@ -95,7 +95,7 @@ Public NotInheritable Class EventViewer : Implements System.Web.IHttpHandler
         ' Write to stream.
         upperBound = Math.Min(CInt(items), eventsCollection.Count) - 1
         urlBase = String.Empty
-        If viewer.TrustLevel > 1 Then
+        If viewer.TrustLevel > TrustLevels.Low Then
             If viewer.UserType = AuthenticationType.Token Then
                 urlBase = String.Format(LogSettings.DefaultCulture, My.Resources.RssLinkId, context.Request.Url.Scheme, context.Request.Url.Authority, context.Request.Url.AbsolutePath, "token=" & viewer.Token & "&")
             Else
@@ -198,7 +198,7 @@ Public NotInheritable Class EventViewer : Implements System.Web.IHttpHandler
 
             ' Option only shown for users in certain roles. Info page shows information from all machines, so
             ' only high level trust viewers should be able to see the information.
-            If _CurrentViewer.TrustLevel > 2 Then
+            If _CurrentViewer.TrustLevel > TrustLevels.Medium Then
                 writer.AddAttribute("name", "getInformation")
                 writer.AddAttribute("class", "get_Information")
                 writer.AddAttribute("title", RSManager.GetTextResource("ViewerInfoLinkText"))
@@ -233,7 +233,7 @@ Public NotInheritable Class EventViewer : Implements System.Web.IHttpHandler
                     ' This feature is disabled for users with no trust, as savedSettings cookies can store
                     ' the state for the export action, meaning that the next time the user logs on, if they
                     ' have high trust, these settings are automatically applied, rather than being cleared.
-                    If _CurrentViewer.TrustLevel > 1 Then
+                    If _CurrentViewer.TrustLevel > TrustLevels.Low Then
                         If id = String.Empty Then
                             writer.AddAttribute("title", RSManager.GetTextResource("ViewerListExportItemsTitle"))
                             writer.AddAttribute("name", "listExportItems")
@@ -547,7 +547,7 @@ Public NotInheritable Class EventViewer : Implements System.Web.IHttpHandler
         writer.WriteLine()
         writer.Write(GetProcessingTimeString)
 
-        If _PageViewType = ViewerPageTypes.EventListView AndAlso id = String.Empty AndAlso _CurrentViewer.TrustLevel > 1 Then
+        If _PageViewType = ViewerPageTypes.EventListView AndAlso id = String.Empty AndAlso _CurrentViewer.TrustLevel > TrustLevels.Low Then
             Dim viewCount As Int32
             viewCount = _ViewCollection.Count
             If viewCount Then
@@ -623,7 +623,7 @@ Public NotInheritable Class EventViewer : Implements System.Web.IHttpHandler
         End If
 
         ' Script libs
-        If _CurrentViewer.TrustLevel > 1 Then
+        If _CurrentViewer.TrustLevel > TrustLevels.Low Then
             outputLink = "<script type=""text/javascript"" src=""{0}""></script>"
             If ViewerSettings.ExternalScriptPaths.Count = 0 Then
                 scriptLink = HtmlAttributeEncode(cs.GetWebResourceUrl(Me.GetType, "SpotAFault.spotafault_scripts.js"))
@@ -797,7 +797,7 @@ Public NotInheritable Class EventViewer : Implements System.Web.IHttpHandler
             writer.RenderBeginTag(HtmlTextWriterTag.Span)
             writer.Write(info.EventMessage)
             writer.RenderEndTag()
-            If _CurrentViewer.TrustLevel > 1 Then
+            If _CurrentViewer.TrustLevel > TrustLevels.Low Then
                 writer.AddAttribute("class", "item_details")
                 writer.AddAttribute("name", "itemDetails")
                 writer.AddAttribute("type", "submit")
@@ -1492,7 +1492,7 @@ Public NotInheritable Class EventViewer : Implements System.Web.IHttpHandler
                     End If
                 End If
             End If
-            If _CurrentViewer.TrustLevel > 1 Then
+            If _CurrentViewer.TrustLevel > TrustLevels.Low Then
                 If form("itemDetails") IsNot Nothing Then
                     Dim temp As String = form("itemDetails")
                     If temp IsNot Nothing Then
@@ -1582,7 +1582,7 @@ Public NotInheritable Class EventViewer : Implements System.Web.IHttpHandler
             Dim querystring As NameValueCollection
             querystring = context.Request.QueryString
             If Not 0 = querystring.Count Then
-                If _CurrentViewer.TrustLevel > 1 Then
+                If _CurrentViewer.TrustLevel > TrustLevels.Low Then
                     ' Is this page an Ajax call returning XML data?
                     Dim temp As String = querystring("a")
                     If temp IsNot Nothing Then
