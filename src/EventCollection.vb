@@ -79,10 +79,10 @@ Friend Class EventCollection
     Using decompressStream As New MemoryStream(decompress)
       ' The bytes are read as a raw Deflate stream with no gzip header, so the stored data must
       ' have been written as raw Deflate.
-      Using gzip As New DeflateStream(decompressStream, CompressionMode.Decompress)
+      Using deflate As New DeflateStream(decompressStream, CompressionMode.Decompress)
         ' The text is decoded as UTF-8; StreamReader still honours a byte order mark if one is
         ' present.
-        Using textReader As New StreamReader(gzip, Encoding.UTF8)
+        Using textReader As New StreamReader(deflate, Encoding.UTF8)
           Return textReader.ReadToEnd()
         End Using
       End Using

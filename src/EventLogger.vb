@@ -357,7 +357,7 @@ Friend NotInheritable Class EventLogger
       If xmlDocument Is Nothing Then Exit Sub
 
       'limit errors to the last X items
-      Dim errorNodes As XmlElement = xmlDocument.DocumentElement
+      Dim logRoot As XmlElement = xmlDocument.DocumentElement
       For Each evt As LogQueDetails In details
         Dim newNode As XmlElement = xmlDocument.CreateElement(evt.XmlDetails.DocumentElement.Name)
         Dim baseDetailsNode As XmlElement = xmlDocument.CreateElement("BaseEventDetails")
@@ -371,7 +371,7 @@ Friend NotInheritable Class EventLogger
         newNode.AppendChild(completeEventNode)
         ' Prepending keeps the newest entry at the top, so trimming from the last child drops the
         ' oldest entries.
-        errorNodes.PrependChild(newNode)
+        logRoot.PrependChild(newNode)
       Next
 
       'trim the totals down so they do not go over the needed amount
@@ -381,10 +381,10 @@ Friend NotInheritable Class EventLogger
       Dim target As LogTarget = LogSettings.EventLogTargets.Find( _
         Function(p As LogTarget) p.Target = LogTargets.ToFile)
       If target IsNot Nothing Then maxItems = target.MaxItems
-      Dim totalNodes As Integer = errorNodes.ChildNodes.Count
+      Dim totalNodes As Integer = logRoot.ChildNodes.Count
       While totalNodes > maxItems
-        errorNodes.RemoveChild(errorNodes.LastChild)
-        totalNodes = errorNodes.ChildNodes.Count
+        logRoot.RemoveChild(logRoot.LastChild)
+        totalNodes = logRoot.ChildNodes.Count
       End While
 
       XmlUtilities.SaveXml(path, xmlDocument)
@@ -406,7 +406,7 @@ Friend NotInheritable Class EventLogger
       End If
 
       'limit errors to the last X items
-      Dim errorNodes As XmlElement = xmlDocument.DocumentElement
+      Dim logRoot As XmlElement = xmlDocument.DocumentElement
       For Each evt As LogQueDetails In details
         Dim newNode As XmlElement = xmlDocument.CreateElement(evt.XmlDetails.DocumentElement.Name)
         Dim baseDetailsNode As XmlElement = xmlDocument.CreateElement("BaseEventDetails")
@@ -416,7 +416,7 @@ Friend NotInheritable Class EventLogger
         Dim compressedXml As Byte() = CompressFromString(evt.XmlDetails.DocumentElement.InnerXml)
         completeEventNode.InnerXml = Convert.ToBase64String(compressedXml)
         newNode.AppendChild(completeEventNode)
-        errorNodes.PrependChild(newNode)
+        logRoot.PrependChild(newNode)
       Next
 
       'trim the totals down so they do not go over the needed amount
@@ -425,10 +425,10 @@ Friend NotInheritable Class EventLogger
       Dim target As LogTarget = LogSettings.EventLogTargets.Find( _
         Function(p As LogTarget) p.Target = LogTargets.ToMemory)
       If target IsNot Nothing Then maxItems = target.MaxItems
-      Dim totalNodes As Integer = errorNodes.ChildNodes.Count
+      Dim totalNodes As Integer = logRoot.ChildNodes.Count
       While totalNodes > maxItems
-        errorNodes.RemoveChild(errorNodes.LastChild)
-        totalNodes = errorNodes.ChildNodes.Count
+        logRoot.RemoveChild(logRoot.LastChild)
+        totalNodes = logRoot.ChildNodes.Count
       End While
 
       If xmlDocument IsNot Nothing Then

@@ -180,8 +180,8 @@ Friend NotInheritable Class InfoPage
             ' the read result. This uses local time, while the SQL test uses UTC.
             Dim fromDate As DateTime = Now.AddYears(-100)
             Dim tillDate As DateTime = Now()
-            Dim infoObtainCode As InformationMessage = Nothing
-            Dim retrievedEvents As List(Of BasicEventInformation) = EventCollection.GetBasicInformationFromXmlFile(fromDate, tillDate, infoObtainCode)
+            Dim errorInformation As InformationMessage = Nothing
+            Dim retrievedEvents As List(Of BasicEventInformation) = EventCollection.GetBasicInformationFromXmlFile(fromDate, tillDate, errorInformation)
             readResult = RSManager.GetInfoPageResource("PageInfoSelectTestPassed").Replace("{0}", CInt(Now.Subtract(testExecutionTime).TotalMilliseconds)).Replace("{1}", retrievedEvents.Count)
             Dim logFileInfo As New FileInfo(Helper.PathInfo(PathInfoTypes.LogFile))
             If logFileInfo.Exists Then
@@ -274,23 +274,22 @@ WriteResults:
     '''-----------------------------------------------------------------------------
     Private Shared Sub TestMSSQLDatabase(ByVal parent As XmlElement)
         Dim infoBasic As BasicEventInformation
-        Dim InsertMessage As String
-        Dim readResult As String = RSManager.GetInfoPageResource("PageInfoCouldNotBeDetermined")
-        Dim selectResult As String = readResult
-        Dim deleteResult As String = readResult
+        Dim connectionMessage As String
+        Dim insertResult As String = RSManager.GetInfoPageResource("PageInfoCouldNotBeDetermined")
+        Dim selectResult As String = insertResult
+        Dim deleteResult As String = insertResult
         Dim testExecutionTime As DateTime
-        ' retrieveDuration ends up holding the number of rows the range select returned, not a
-        ' time. It stays -1 unless the select succeeds.
-        Dim retrieveDuration As Integer = -1
+        ' The row count of the range select; it stays -1 unless the select succeeds.
+        Dim retrievedCount As Integer = -1
         Dim retrievedTable As New DataTable
         retrievedTable.Locale = LogSettings.DefaultCulture
-        Dim infoObtainCode As InformationMessage = Nothing
+        Dim errorInformation As InformationMessage = Nothing
         ' An empty string means the connection opened. Otherwise the message goes under the
         ' connection element, and the jump leaves insert, select and delete all reading "could
         ' not be determined".
-        InsertMessage = HasDataConnection()
-        If InsertMessage <> String.Empty Then
-            XmlUtilities.SetElementValue(parent, "PageInfoLogToSqlTestConnection", LogSettings.ConnectionStringName & My.Resources.SpaceCharacter & InsertMessage)
+        connectionMessage = HasDataConnection()
+        If connectionMessage <> String.Empty Then
+            XmlUtilities.SetElementValue(parent, "PageInfoLogToSqlTestConnection", LogSettings.ConnectionStringName & My.Resources.SpaceCharacter & connectionMessage)
             GoTo WriteResults
         End If
         infoBasic = New BasicEventInformation
@@ -310,42 +309,41 @@ WriteResults:
         testExecutionTime = Now()
         Try
             DataManager.InsertEventToLog(infoBasic, EventLogger.CompressFromString(extendedEventInfo.OuterXml))
-            ' The insert outcome is kept in readResult and written to the Insert element.
-            readResult = RSManager.GetInfoPageResource("PageInfoAccessTestPassed").Replace("{0}", CInt(Now.Subtract(testExecutionTime).TotalMilliseconds))
+            insertResult = RSManager.GetInfoPageResource("PageInfoAccessTestPassed").Replace("{0}", CInt(Now.Subtract(testExecutionTime).TotalMilliseconds))
         Catch exNull As NullReferenceException
-            readResult = RSManager.GetInfoPageResource("PageInfoAccessTestFailed").Replace("{0}", exNull.Message)
+            insertResult = RSManager.GetInfoPageResource("PageInfoAccessTestFailed").Replace("{0}", exNull.Message)
             GoTo WriteResults
         Catch exSec As SecurityException
-            readResult = RSManager.GetInfoPageResource("PageInfoAccessTestFailed").Replace("{0}", exSec.Message)
+            insertResult = RSManager.GetInfoPageResource("PageInfoAccessTestFailed").Replace("{0}", exSec.Message)
             GoTo WriteResults
         Catch exSql As SqlException
-            readResult = RSManager.GetInfoPageResource("PageInfoAccessTestFailed").Replace("{0}", exSql.Message)
+            insertResult = RSManager.GetInfoPageResource("PageInfoAccessTestFailed").Replace("{0}", exSql.Message)
             GoTo WriteResults
         End Try
         testExecutionTime = Now()
-        DataManager.SelectEventsFromLog(Date.UtcNow.AddYears(-100), Date.UtcNow, retrievedTable, infoObtainCode)
-        Dim retrieveSingleDurantion As Date = Now()
-        DataManager.SelectSingleEventDataFromLog(infoBasic.EventID.ToString, infoObtainCode)
-        ' Success is judged only by infoObtainCode staying Nothing after both selects.
-        If infoObtainCode Is Nothing Then
-            retrieveDuration = retrievedTable.Rows.Count
+        DataManager.SelectEventsFromLog(Date.UtcNow.AddYears(-100), Date.UtcNow, retrievedTable, errorInformation)
+        Dim singleSelectStart As Date = Now()
+        DataManager.SelectSingleEventDataFromLog(infoBasic.EventID.ToString, errorInformation)
+        ' Success is judged only by errorInformation staying Nothing after both selects.
+        If errorInformation Is Nothing Then
+            retrievedCount = retrievedTable.Rows.Count
             ' The reported time runs from the start of the range select to the start of the
             ' single-event select, so the single fetch is not included.
-            selectResult = RSManager.GetInfoPageResource("PageInfoSelectTestPassed").Replace("{0}", CInt(retrieveSingleDurantion.Subtract(testExecutionTime).TotalMilliseconds)).Replace("{1}", retrieveDuration)
+            selectResult = RSManager.GetInfoPageResource("PageInfoSelectTestPassed").Replace("{0}", CInt(singleSelectStart.Subtract(testExecutionTime).TotalMilliseconds)).Replace("{1}", retrievedCount)
         Else
-            selectResult = RSManager.GetInfoPageResource("PageInfoAccessTestFailed").Replace("{0}", infoObtainCode.MessageString)
+            selectResult = RSManager.GetInfoPageResource("PageInfoAccessTestFailed").Replace("{0}", errorInformation.MessageString)
         End If
         ' This is reset so that a message left by the selects is not read as a delete failure.
-        infoObtainCode = Nothing
+        errorInformation = Nothing
         testExecutionTime = Now()
-        DataManager.ClearEventsFromLogByIDs(infoBasic.EventID.ToString, infoObtainCode)
-        If infoObtainCode Is Nothing Then
+        DataManager.ClearEventsFromLogByIDs(infoBasic.EventID.ToString, errorInformation)
+        If errorInformation Is Nothing Then
             deleteResult = RSManager.GetInfoPageResource("PageInfoAccessTestPassed").Replace("{0}", CInt(Now.Subtract(testExecutionTime).TotalMilliseconds))
         Else
-            deleteResult = RSManager.GetInfoPageResource("PageInfoAccessTestFailed").Replace("{0}", infoObtainCode.MessageString)
+            deleteResult = RSManager.GetInfoPageResource("PageInfoAccessTestFailed").Replace("{0}", errorInformation.MessageString)
         End If
 WriteResults:
-        XmlUtilities.SetElementValue(parent, "PageInfoLogToSqlTestInsert", readResult)
+        XmlUtilities.SetElementValue(parent, "PageInfoLogToSqlTestInsert", insertResult)
         XmlUtilities.SetElementValue(parent, "PageInfoLogToSqlTestSelect", selectResult)
         XmlUtilities.SetElementValue(parent, "PageInfoLogToSqlTestDelete", deleteResult)
     End Sub
@@ -490,7 +488,7 @@ WriteResults:
         XmlUtilities.SetElementValue(hostElement, "PageInfoHostTrustLevel", trustLevel.ToString)
         Try
             XmlUtilities.SetElementValue(hostElement, "PageInfoHostThreadUser", Helper.CurrentRequest.LogonUserIdentity.Name)
-        Catch exNull As InvalidOperationException
+        Catch exOper As InvalidOperationException
             XmlUtilities.SetElementValue(hostElement, "PageInfoHostThreadUser", RSManager.GetInfoPageResource("PageInfoCouldNotBeDetermined"))
         End Try
         Dim currentUrl As String = Helper.CurrentRequest.Url.Host

@@ -142,15 +142,15 @@ Public NotInheritable Class LogProvider
     '-- Get the settings for the log type currently being processed.
     Dim objLogProfile As EventTypeLogProfile = LogSettings.LogProfiles.Find(Function(p) p.EventType = objLogType)
     ' Log types without a profile fall back to BaseEventDetails.
-    Dim logType As EventLogDetail = If(objLogProfile IsNot Nothing, objLogProfile.DetailLevel, EventLogDetail.BaseEventDetails)
-    Dim bAppDetails As Boolean = LogLevel(logType, EventLogDetail.ApplicationDetails)
-    Dim bExDetails As Boolean = LogLevel(logType, EventLogDetail.ExceptionDetails)
-    Dim bFormDetails As Boolean = LogLevel(logType, EventLogDetail.FormDetails)
-    Dim bHeaderDetails As Boolean = LogLevel(logType, EventLogDetail.HeadersDetails)
-    Dim bProcessDetails As Boolean = LogLevel(logType, EventLogDetail.ProcessDetails)
-    Dim bStatistics As Boolean = LogLevel(logType, EventLogDetail.ProcessStatistics)
-    Dim bRequestDetails As Boolean = LogLevel(logType, EventLogDetail.RequestDetails)
-    Dim bServerVariables As Boolean = LogLevel(logType, EventLogDetail.ServerVariables)
+    Dim detailLevel As EventLogDetail = If(objLogProfile IsNot Nothing, objLogProfile.DetailLevel, EventLogDetail.BaseEventDetails)
+    Dim bAppDetails As Boolean = LogLevel(detailLevel, EventLogDetail.ApplicationDetails)
+    Dim bExDetails As Boolean = LogLevel(detailLevel, EventLogDetail.ExceptionDetails)
+    Dim bFormDetails As Boolean = LogLevel(detailLevel, EventLogDetail.FormDetails)
+    Dim bHeaderDetails As Boolean = LogLevel(detailLevel, EventLogDetail.HeadersDetails)
+    Dim bProcessDetails As Boolean = LogLevel(detailLevel, EventLogDetail.ProcessDetails)
+    Dim bStatistics As Boolean = LogLevel(detailLevel, EventLogDetail.ProcessStatistics)
+    Dim bRequestDetails As Boolean = LogLevel(detailLevel, EventLogDetail.RequestDetails)
+    Dim bServerVariables As Boolean = LogLevel(detailLevel, EventLogDetail.ServerVariables)
 
     '-- Start the xml object that will keep all the loggin detail information
     Dim xmlEvent As XmlDocument = XmlUtilities.CreateXmlDocument(False, "EventInformation")
@@ -276,11 +276,11 @@ Public NotInheritable Class LogProvider
     Return aQue
   End Function
   ''' <summary>
-  ''' True only when every bit of detail is set. For example, with logTypes 5 (0101), detail 4 gives
-  ''' True and detail 6 gives False.
+  ''' True only when every bit of detail is set. For example, with detailLevel 5 (0101), detail 4
+  ''' gives True and detail 6 gives False.
   ''' </summary>
-  Private Shared Function LogLevel(ByVal logTypes As EventLogDetail, ByVal detail As EventLogDetail) As Boolean
-    Return (logTypes And detail) = detail
+  Private Shared Function LogLevel(ByVal detailLevel As EventLogDetail, ByVal detail As EventLogDetail) As Boolean
+    Return (detailLevel And detail) = detail
   End Function
 #End Region
 

@@ -74,18 +74,14 @@ Public Class LogTarget
 #End Region
 
 #Region "Constructor"
-  ''' <summary>
-  ''' Parameter names differ from the properties they set: name sets Target, maxSize sets MaxItems,
-  ''' sendAsync sets Async, details sets Attachment and expire sets MemoryExpire.
-  ''' </summary>
-  Friend Sub New(ByVal name As LogTargets, ByVal enabled As Boolean, ByVal maxSize As Integer, ByVal sendAsync As Boolean, ByVal connection As String, ByVal details As Boolean, ByVal expire As Integer)
-    Me._Target = name
+  Friend Sub New(ByVal target As LogTargets, ByVal enabled As Boolean, ByVal maxItems As Integer, ByVal async As Boolean, ByVal connectionString As String, ByVal attachment As Boolean, ByVal memoryExpire As Integer)
+    Me._Target = target
     Me._IsEnabled = enabled
-    Me._MaxItems = maxSize
-    Me._Async = sendAsync
-    Me._ConnectionString = connection
-    Me._Attachment = details
-    Me._MemoryExpire = expire
+    Me._MaxItems = maxItems
+    Me._Async = async
+    Me._ConnectionString = connectionString
+    Me._Attachment = attachment
+    Me._MemoryExpire = memoryExpire
   End Sub
 #End Region
 

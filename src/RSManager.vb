@@ -282,8 +282,8 @@ Friend NotInheritable Class RSManager
                     Dim iType As AuthenticationType = GetAuthenticationType(node, AuthenticationType.None)
                     ' An empty attribute name makes GetString return the inner text of the
                     ' Access element.
-                    Dim un As String = GetString(node, "", "")
-                    Dim va As New ViewerAccess(iType, tl, un)
+                    Dim token As String = GetString(node, "", "")
+                    Dim va As New ViewerAccess(iType, tl, token)
                     list.Add(va)
                 End If
             Next
@@ -360,7 +360,7 @@ Friend NotInheritable Class RSManager
         Dim defaultCulture As CultureInfo = GetCulture(sRoot.SelectSingleNode("GeneralSettings/DefaultCulture"), My.Resources.EventViewerDefaultCulture)
         Dim debugDisable As Boolean = GetBoolean(sRoot.SelectSingleNode("GeneralSettings/DisableWhenDebug"), "value", False)
         Dim eventTypeProfiles As List(Of EventTypeLogProfile) = GetEventTypeProfiles(DirectCast(sRoot.SelectSingleNode("EventLogging/LogDetails/EventTypes"), XmlElement))
-        Dim maxItem As Integer = GetInt(sRoot.SelectSingleNode("EventLogging/MaxEventMessageSize"), "value", 2048, True)
+        Dim maxMessage As Integer = GetInt(sRoot.SelectSingleNode("EventLogging/MaxEventMessageSize"), "value", 2048, True)
         Dim maxXml As Integer = GetInt(sRoot.SelectSingleNode("EventLogging/MaxEventXmlSize"), "value", 8192, True)
         Dim logTargetCollection As List(Of LogTarget) = GetLogTargets(DirectCast(sRoot.SelectSingleNode("EventLogging/LogTargets"), XmlElement))
         ' SelectSingleNode returns only the first ToMSSQL target, and its connection string is
@@ -372,7 +372,7 @@ Friend NotInheritable Class RSManager
         Dim timeOffset As TimeSpan = TimeSpan.FromMinutes(GetTimeOffset(sRoot.SelectSingleNode("GeneralSettings/TimeOffset"), "minutesFromUTC", 0))
         Dim enableOffset As Boolean = GetBoolean(sRoot.SelectSingleNode("GeneralSettings/TimeOffset"), "enabled", False)
         Dim logSettings As New Settings.LogSettings( _
-                    appName, defaultCulture, debugDisable, eventTypeProfiles, maxItem, maxXml, logTargetCollection, _
+                    appName, defaultCulture, debugDisable, eventTypeProfiles, maxMessage, maxXml, logTargetCollection, _
                     mssqlConnectionString, attachment, iFilters, timeOffset, enableOffset, async, cacheDuration)
         ' The same expiry rule applies as for the e-mail settings: a cacheDuration of 0 means
         ' the object is rebuilt on the next call.
@@ -474,12 +474,12 @@ Friend NotInheritable Class RSManager
                     Dim Enabled As Boolean = GetBoolean(tNode, "enabled", False)
                     Dim maxItems As Integer = GetInt(tNode, "maxItems", 500, True)
                     Dim async As Boolean = GetBoolean(tNode, "async", False)
-                    Dim server As Boolean = GetBoolean(tNode, "attachment", False)
-                    Dim cstring As String = GetString(tNode, "connectionString", "")
+                    Dim attachment As Boolean = GetBoolean(tNode, "attachment", False)
+                    Dim connectionString As String = GetString(tNode, "connectionString", "")
                     ' Any expiry below -1 becomes -1, which is also the default when the
                     ' attribute is missing.
                     Dim expiry As Integer = Math.Max(GetInt(tNode, "expiry", -1, False), -1)
-                    Targets.Add(New LogTarget(CType([Enum].Parse(GetType(LogTargets), sType), LogTargets), Enabled, maxItems, async, cstring, server, expiry))
+                    Targets.Add(New LogTarget(CType([Enum].Parse(GetType(LogTargets), sType), LogTargets), Enabled, maxItems, async, connectionString, attachment, expiry))
                 End If
             End If
         Next

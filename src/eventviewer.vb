@@ -81,7 +81,7 @@ Public NotInheritable Class EventViewer : Implements System.Web.IHttpHandler
         Dim orderedCollection As EventCollection
         ' Data holders
         Dim rssMessage As BasicEventInformation
-        Dim remainder As InformationMessage = Nothing
+        Dim message As InformationMessage = Nothing
         Dim eventsCollection As List(Of BasicEventInformation)
         ' Statistical holders
         Dim upperBound As Int32
@@ -91,7 +91,7 @@ Public NotInheritable Class EventViewer : Implements System.Web.IHttpHandler
 
         WriteRssStart(xWriter)
         orderedCollection = New EventCollection(ViewerSettings.DefaultFilter)
-        eventsCollection = orderedCollection.FilteredEvents(remainder)
+        eventsCollection = orderedCollection.FilteredEvents(message)
         ' Write to stream.
         upperBound = Math.Min(CInt(items), eventsCollection.Count) - 1
         urlBase = String.Empty
@@ -416,8 +416,8 @@ Public NotInheritable Class EventViewer : Implements System.Web.IHttpHandler
     End Sub
 
     Private Sub EventXmlDocument(ByVal context As HttpContext, ByVal id As String)
-        Dim _Return As Stream
-        Dim xmlDate As String = String.Empty
+        Dim output As Stream
+        Dim xmlData As String = String.Empty
         Dim fileName As String
         Dim itemDetails As InformationMessage
         Dim itemXmlDoc As XmlDocument
@@ -426,22 +426,22 @@ Public NotInheritable Class EventViewer : Implements System.Web.IHttpHandler
             id = RSManager.GetTextResource("ViewerEventIDNotValid")
         Else
             itemDetails = Nothing
-            xmlDate = _EventCollection.GetSingleEventXmlFromLog(id, itemDetails)
+            xmlData = _EventCollection.GetSingleEventXmlFromLog(id, itemDetails)
         End If
 
         itemXmlDoc = CreateXmlDocument(True, "EventInformation")
         itemXmlDoc.DocumentElement.SetAttribute("utcTime", XmlConvert.ToString(Date.UtcNow, XmlDateTimeSerializationMode.Utc))
 
-        If xmlDate = String.Empty Then
+        If xmlData = String.Empty Then
             ' Item was not returned
             itemXmlDoc.DocumentElement.SetAttribute("isError", "true")
             itemXmlDoc.DocumentElement.InnerXml = String.Format(LogSettings.DefaultCulture, RSManager.GetTextResource("ViewerEventLogItemNotFound"), id, _Filter.Store.ToString())
         Else
-            itemXmlDoc.DocumentElement.InnerXml = xmlDate
+            itemXmlDoc.DocumentElement.InnerXml = xmlData
         End If
         fileName = "event_" & id & ".xml"
-        _Return = XmlResponseStream(context, fileName, "application/xml")
-        Using writer As TextWriter = New StreamWriter(_Return)
+        output = XmlResponseStream(context, fileName, "application/xml")
+        Using writer As TextWriter = New StreamWriter(output)
             writer.Write(itemXmlDoc.OuterXml)
             writer.Flush()
             writer.Close()
@@ -450,8 +450,8 @@ Public NotInheritable Class EventViewer : Implements System.Web.IHttpHandler
     End Sub
 
     Private Sub ExportEventLog(ByVal context As HttpContext)
-        Dim _Return As Stream
-        Dim strTempStore As String
+        Dim output As Stream
+        Dim fileName As String
         Dim itemDetails As InformationMessage
         Dim logItem As BasicEventInformation
         Dim xmlItem As XmlElement
@@ -459,8 +459,8 @@ Public NotInheritable Class EventViewer : Implements System.Web.IHttpHandler
         Dim declaration As XmlDeclaration
         Dim exportElement As XmlElement
 
-        strTempStore = String.Format(LogSettings.DefaultCulture, My.Resources.ExportLogFileName, _Filter.Store.ToString(), Date.UtcNow.ToString("yyyyMMdd_Hmm_UTC", LogSettings.DefaultCulture))
-        _Return = XmlResponseStream(context, strTempStore, "application/xml")
+        fileName = String.Format(LogSettings.DefaultCulture, My.Resources.ExportLogFileName, _Filter.Store.ToString(), Date.UtcNow.ToString("yyyyMMdd_Hmm_UTC", LogSettings.DefaultCulture))
+        output = XmlResponseStream(context, fileName, "application/xml")
 
         xmlDoc = New XmlDocument
         declaration = xmlDoc.CreateXmlDeclaration("1.0", "utf-8", Nothing)
@@ -473,10 +473,10 @@ Public NotInheritable Class EventViewer : Implements System.Web.IHttpHandler
         For Each logItem In _ViewCollection
             itemDetails = Nothing
             xmlItem = xmlDoc.CreateElement("EventInformation")
-            Dim re As XmlDocument = _EventCollection.GetSingleEventFromLog(logItem.EventID.ToString, itemDetails)
+            Dim eventXml As XmlDocument = _EventCollection.GetSingleEventFromLog(logItem.EventID.ToString, itemDetails)
             Try
                 If itemDetails Is Nothing Then
-                    xmlItem.InnerXml = re.DocumentElement.InnerXml
+                    xmlItem.InnerXml = eventXml.DocumentElement.InnerXml
                 Else
                     SetElementValue(xmlItem, "EventID", logItem.EventID.ToString)
                     SetElementValue(xmlItem, "ErrorMessage", itemDetails.MessageString)
@@ -492,7 +492,7 @@ Public NotInheritable Class EventViewer : Implements System.Web.IHttpHandler
         Next
         exportElement.SetAttribute("items", exportElement.ChildNodes.Count.ToString(LogSettings.DefaultCulture))
 
-        Using writer As TextWriter = New StreamWriter(_Return)
+        Using writer As TextWriter = New StreamWriter(output)
             writer.Write(xmlDoc.OuterXml)
             writer.Flush()
             writer.Close()
@@ -1428,9 +1428,9 @@ Public NotInheritable Class EventViewer : Implements System.Web.IHttpHandler
         Dim renderEventListState As String
         Dim message As InformationMessage = Nothing
         Dim clientScript As ClientScriptManager
-        Dim pagemessage As String
+        Dim pageTitle As String
         Dim infoPageType As InfoPageTypes = InfoPageTypes.None
-        Dim additema As Boolean
+        Dim isDeleted As Boolean
         ' Capture staritng page time for processing.
         _StartProcessPage = Now
         _CurrentViewer = CurrentLogViewer()
@@ -1475,20 +1475,20 @@ Public NotInheritable Class EventViewer : Implements System.Web.IHttpHandler
 
             ' Process commands coming from the page itself.
             Dim state As String = form("pageState")
-            Dim _Regex As Regex
-            Dim temp_array As String()
+            Dim stateRegex As Regex
+            Dim stateItems As String()
 
             If state IsNot Nothing Then
-                _Regex = New Regex(My.Resources.ValidPageStatus)
+                stateRegex = New Regex(My.Resources.ValidPageStatus)
                 ' Only load the state if it is a valid state string.
-                If _Regex.IsMatch(state) Then
+                If stateRegex.IsMatch(state) Then
                     ' Split state items
-                    temp_array = state.Split(","c)
-                    If temp_array.Length > 0 Then
-                        renderFilterBoxState = temp_array(0)
+                    stateItems = state.Split(","c)
+                    If stateItems.Length > 0 Then
+                        renderFilterBoxState = stateItems(0)
                     End If
-                    If temp_array.Length > 1 Then
-                        renderEventListState = temp_array(1)
+                    If stateItems.Length > 1 Then
+                        renderEventListState = stateItems(1)
                     End If
                 End If
             End If
@@ -1527,12 +1527,12 @@ Public NotInheritable Class EventViewer : Implements System.Web.IHttpHandler
                         If temp IsNot Nothing Then
                             Try
                                 id = New Guid(temp).ToString()
-                                additema = True
+                                isDeleted = True
                             Catch ex As FormatException
                                 ' Display an error and clear the itemID so nothing bad happens with an invalid ID.
                                 id = String.Empty
                                 message = New InformationMessage(MessageTypes.ErrorMessage, RSManager.GetTextResource("ViewerErrorNotValidID"), 0)
-                                additema = False
+                                isDeleted = False
                             End Try
                             ' The client goes to the item details and then to delete the item to a dedicated page.
                             ' So show the default page with the item present state is not set.
@@ -1570,8 +1570,8 @@ Public NotInheritable Class EventViewer : Implements System.Web.IHttpHandler
                 End If
                 ' Pagination requires paging object as integer.
             ElseIf form("pageIndex") IsNot Nothing Then
-                Dim temp3 As String = form("pageIndex")
-                If Integer.TryParse(temp3, _Filter.PageIndex()) Then
+                Dim pageIndex As String = form("pageIndex")
+                If Integer.TryParse(pageIndex, _Filter.PageIndex()) Then
                     ' Correct the numbering system for log values.
                     _Filter.PageIndex() = Int32.Parse(form("pageIndex"), LogSettings.DefaultCulture) - 1
                     _PageViewType = ViewerPageTypes.EventListView
@@ -1652,7 +1652,7 @@ Public NotInheritable Class EventViewer : Implements System.Web.IHttpHandler
                 message = New InformationMessage(MessageTypes.ErrorMessage, RSManager.GetTextResource("ViewerErrorDeniedPermissions"), 0)
                 id = String.Empty
             End If
-        ElseIf additema Then
+        ElseIf isDeleted Then
             Dim logCollection As New EventCollection(_Filter)
             If _CurrentViewer.TrustLevel = TrustLevels.High Then
                 Dim counter As Int32
@@ -1685,24 +1685,24 @@ Public NotInheritable Class EventViewer : Implements System.Web.IHttpHandler
             Case ViewerPageTypes.AjaxView
                 _PageViewType = ViewerPageTypes.EventListView
                 SetFilterCookie(context)
-                Dim updatedCollection As XmlDocument
+                Dim eventXml As XmlDocument
                 ' Get the ViewCollection
                 _ViewCollection = _EventCollection.FilteredEvents(message)
-                updatedCollection = _EventCollection.GetSingleEventFromLog(id, message)
+                eventXml = _EventCollection.GetSingleEventFromLog(id, message)
 
-                If updatedCollection IsNot Nothing Then
+                If eventXml IsNot Nothing Then
                     ' Change the current type indicator for the Code-behind div logic and render the item details to the user.
-                    updatedCollection.DocumentElement.SetAttribute("type", "details")
+                    eventXml.DocumentElement.SetAttribute("type", "details")
                     If _CurrentViewer.TrustLevel = TrustLevels.High Then
-                        updatedCollection.DocumentElement.SetAttribute("DeleteText", RSManager.GetTextResource("ViewerSingleItemDeleteTitle"))
+                        eventXml.DocumentElement.SetAttribute("DeleteText", RSManager.GetTextResource("ViewerSingleItemDeleteTitle"))
                     End If
-                    updatedCollection.DocumentElement.SetAttribute("ExportText", RSManager.GetTextResource("ViewerSingleItemExportTitle"))
+                    eventXml.DocumentElement.SetAttribute("ExportText", RSManager.GetTextResource("ViewerSingleItemExportTitle"))
                     If ViewerSettings.DetailedMessages Then
                         Dim lDetail As String
                         Dim xData As XmlNodeList
                         ' GetElementsByTagName gets ALL the elements of this type in any subdocument. Because we have control, we know that the element is a top level child of the
                         ' document element (custom XML only has one root).
-                        xData = updatedCollection.GetElementsByTagName("EventMessage")
+                        xData = eventXml.GetElementsByTagName("EventMessage")
                         If xData.Count Then
                             ' Strip the message to its first line and set the inner string of the element as this message only.
                             lDetail = xData(0).InnerXml.Split(ControlChars.Cr)(0)
@@ -1711,20 +1711,20 @@ Public NotInheritable Class EventViewer : Implements System.Web.IHttpHandler
                     End If
                 Else
                     ' Display a warning if the ID is not found (it should always be found, but there may be cases with DB lag or corruption).
-                    updatedCollection = CreateXmlDocument(True, "ErrorText")
-                    updatedCollection.DocumentElement.SetAttribute("type", "error")
-                    updatedCollection.DocumentElement.InnerXml = RSManager.GetTextResource("ViewerEventLogItemNotFound").Replace("{0}", id).Replace("{1}", _Filter.StoreName)
+                    eventXml = CreateXmlDocument(True, "ErrorText")
+                    eventXml.DocumentElement.SetAttribute("type", "error")
+                    eventXml.DocumentElement.InnerXml = RSManager.GetTextResource("ViewerEventLogItemNotFound").Replace("{0}", id).Replace("{1}", _Filter.StoreName)
                 End If
                 ' It is important to note the time to process the requested item.
-                updatedCollection.DocumentElement.SetAttribute("processTime", Math.Ceiling(Now.Subtract(_StartProcessPage).TotalMilliseconds).ToString(LogSettings.DefaultCulture))
-                AjaxResponse(context, updatedCollection.OuterXml)
+                eventXml.DocumentElement.SetAttribute("processTime", Math.Ceiling(Now.Subtract(_StartProcessPage).TotalMilliseconds).ToString(LogSettings.DefaultCulture))
+                AjaxResponse(context, eventXml.OuterXml)
             Case Else ' All other pages (including Info and Details)
                 '  ========================
                 ' BUILD DETAILS AND VIEWS
                 '  ========================
                 SetFilterCookie(context)
                 _ViewCollection = _EventCollection.FilteredEvents(message)
-                pagemessage = String.Format(LogSettings.DefaultCulture, RSManager.GetTextResource("ViewerPageTitleText"), LogSettings.ApplicationName)
+                pageTitle = String.Format(LogSettings.DefaultCulture, RSManager.GetTextResource("ViewerPageTitleText"), LogSettings.ApplicationName)
                 ' Content is now ready for output, so start the gzip/deflate compression stream.
                 CompressOutput()
 
@@ -1733,13 +1733,13 @@ Public NotInheritable Class EventViewer : Implements System.Web.IHttpHandler
                 Dim itemDetailsXmlDoc As XmlDocument
                 Dim ProcessedString As String
                 Dim startDetailsHeader As String
-                Dim textBody As String
+                Dim pageStatus As String
                 Dim htmlWriter As HtmlTextWriter
 
                 htmlWriter = New HtmlTextWriter(context.Response.Output)
-                textBody = renderFilterBoxState & "," & renderEventListState
+                pageStatus = renderFilterBoxState & "," & renderEventListState
                 ' Start rendering visual items to the browser - header and main containDiv content.
-                RenderDocumentStart(htmlWriter, pagemessage, clientScript, _CurrentViewer, infoPageType, textBody, id)
+                RenderDocumentStart(htmlWriter, pageTitle, clientScript, _CurrentViewer, infoPageType, pageStatus, id)
                 queryItem = Nothing
                 If id = String.Empty Then
                     RenderPageHead(htmlWriter, String.Empty, infoPageType)

@@ -8,8 +8,6 @@ Namespace Settings
     Friend Class LogSettings
 
         ''' <summary>
-        ''' Parameter names differ from the properties: offset feeds OffsetMinutes, async feeds
-        ''' SendAsync, expiry feeds CacheExpiry and connectionString feeds ConnectionStringName.
         ''' Nothing is validated, so null lists, null culture or negative sizes are stored exactly
         ''' as given.
         ''' </summary>
@@ -19,14 +17,14 @@ Namespace Settings
                        ByVal profiles As List(Of EventTypeLogProfile), _
                        ByVal maxEventMsg As Integer, _
                        ByVal maxEventXml As Integer, _
-                       ByVal logTypes As List(Of LogTarget), _
-                       ByVal connectionString As String, _
+                       ByVal targets As List(Of LogTarget), _
+                       ByVal connectionStringName As String, _
                        ByVal attachment As Boolean, _
                        ByVal filterList As LogFilters, _
-                       ByVal offset As TimeSpan, _
+                       ByVal offsetMinutes As TimeSpan, _
                        ByVal offsetEnabled As Boolean, _
-                       ByVal async As Boolean, _
-                       ByVal expiry As Integer)
+                       ByVal sendAsync As Boolean, _
+                       ByVal cacheExpiry As Integer)
 
             _ApplicationName = appName
             _DefaultCulture = culture
@@ -35,17 +33,17 @@ Namespace Settings
             _MaxEventXmlSize = maxEventXml
             ' The list reference is stored and later returned unchanged, with no copy made.
             ' Changes made through the caller's reference show up in these settings.
-            _EventLogTargets = logTypes
-            _ConnectionStringName = connectionString
+            _EventLogTargets = targets
+            _ConnectionStringName = connectionStringName
             _SendAttachment = attachment
             _Filters = filterList
             _LogProfiles = profiles
             ' OffsetMinutes holds a TimeSpan, not a count of minutes. It is stored whatever the
             ' value of OffsetTimeIsEnabled.
-            _OffsetMinutes = offset
+            _OffsetMinutes = offsetMinutes
             _OffsetTimeIsEnabled = offsetEnabled
-            _SendAsync = async
-            _CacheExpiry = expiry
+            _SendAsync = sendAsync
+            _CacheExpiry = cacheExpiry
 
         End Sub
 

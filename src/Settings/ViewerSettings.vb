@@ -7,7 +7,7 @@ Namespace Settings
     Friend Class ViewerSettings
 
 
-        Friend Sub New(ByVal viewerCacheDuration As Integer, ByVal cssPaths As List(Of String), ByVal scriptPaths As List(Of String), ByVal filter As EventFilter, ByVal accessList As ViewerAccessList, ByVal combine As Boolean, ByVal autodelay As Integer)
+        Friend Sub New(ByVal viewerCacheDuration As Integer, ByVal cssPaths As List(Of String), ByVal scriptPaths As List(Of String), ByVal filter As EventFilter, ByVal accessList As ViewerAccessList, ByVal detailedMessages As Boolean, ByVal autoCloseDelay As Integer)
 
             _EventViewerCacheDuration = viewerCacheDuration
             ' Both path lists are stored without copying. Changes through the caller's references
@@ -16,11 +16,9 @@ Namespace Settings
             _ExternalScriptPaths = scriptPaths
             _DefaultFilter = filter
             _ViewersWithAccess = accessList
-            ' The combine argument fills DetailedMessages despite the different name, so keep
-            ' argument positions aligned when calling.
-            _DetailedMessages = combine
-            ' autodelay is stored as a plain integer with no unit applied here.
-            _AutoCloseDelay = autodelay
+            _DetailedMessages = detailedMessages
+            ' autoCloseDelay is stored as a plain integer with no unit applied here.
+            _AutoCloseDelay = autoCloseDelay
 
         End Sub
 
