@@ -28,13 +28,12 @@ Friend Class EventCollection
   ''' <summary>
   ''' Gets or sets the Filter applied to the Events.
   ''' </summary>
-  Friend Property Filter() As Object
+  Friend Property Filter() As EventFilter
     Get
       Return _Filter
     End Get
-    Set(ByVal value As Object)
-      ' DirectCast throws InvalidCastException for any value that is not an EventFilter.
-      _Filter = DirectCast(value, EventFilter)
+    Set(ByVal value As EventFilter)
+      _Filter = value
     End Set
   End Property
 

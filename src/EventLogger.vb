@@ -107,7 +107,6 @@ Friend NotInheritable Class EventLogger
       ' entries added by failed SQL or file writes.
       Dim singleMessageList As New List(Of LogQueDetails)
       singleMessageList.Add(details)
-      CreateMultiEventEmail(singleMessageList, LogSettings.SendAttachment)
       Dim singleMessage As MailMessage = CreateMultiEventEmail(singleMessageList, LogSettings.SendAttachment)
       Dim msgList As New List(Of MailMessage)()
       msgList.Add(singleMessage)

@@ -154,21 +154,15 @@ Friend NotInheritable Class Helper
     Friend Shared Function GetProperString(ByVal input As String, ByVal max As Integer) As String
 
         Dim currentLength = Encoding.Default.GetByteCount(input & My.Resources.EventMessageIsTruncated)
-        Dim lengthIsOver As Boolean
 
         If currentLength <= max Then Return input
-        lengthIsOver = True
         max = max - Encoding.Default.GetByteCount(My.Resources.EventMessageIsTruncated)
         Do While currentLength > max
             input = input.Substring(0, input.Length - 1)
             currentLength = Encoding.Default.GetByteCount(input)
         Loop
 
-        If lengthIsOver Then
-            input = input & My.Resources.EventMessageIsTruncated
-        End If
-
-        Return input
+        Return input & My.Resources.EventMessageIsTruncated
 
     End Function
 

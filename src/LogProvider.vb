@@ -272,8 +272,7 @@ Public NotInheritable Class LogProvider
       End While
     End If
     'Return the web que object
-    Dim aQue As New LogQueDetails(objInfo, xmlEvent)
-    Return aQue
+    Return New LogQueDetails(objInfo, xmlEvent)
   End Function
   ''' <summary>
   ''' True only when every bit of detail is set. For example, with detailLevel 5 (0101), detail 4

@@ -190,7 +190,7 @@ Friend NotInheritable Class RSManager
 #Region "Private Methods"
 
     Private Shared Function GetInfoPage() As Hashtable
-        Dim infoPage As New Hashtable
+        Dim infoPage As Hashtable
         Dim cacheKey As String = My.Resources.InfoPageResourcesCacheName
         If HttpRuntime.Cache.Item(cacheKey) Is Nothing Then
             infoPage = LoadTextResources(cacheKey, PathInfoTypes.InfoPageDocument)
@@ -201,7 +201,7 @@ Friend NotInheritable Class RSManager
     End Function
 
     Private Shared Function GetResource() As Hashtable
-        Dim resources As New Hashtable
+        Dim resources As Hashtable
         Dim cacheKey As String = My.Resources.TextResourcesCacheName
         If HttpRuntime.Cache.Item(cacheKey) Is Nothing Then
             resources = LoadTextResources(cacheKey, PathInfoTypes.Resources)
@@ -265,7 +265,7 @@ Friend NotInheritable Class RSManager
         Return defaultValue
     End Function
 
-    Private Shared Function GetViewersWithAccess(ByVal root As XmlElement) As List(Of ViewerAccess)
+    Private Shared Function GetViewersWithAccess(ByVal root As XmlElement) As ViewerAccessList
         Dim list As New ViewerAccessList
         If root Is Nothing Then Return list
         ' When License.Verified() is False, the list is enabled with no entries and the
@@ -386,10 +386,7 @@ Friend NotInheritable Class RSManager
         Dim cacheDuration As Integer = GetInt(sRoot, "cacheDuration", 0, True)
         Dim ExternalCssPaths As List(Of String) = GetExternalPaths(DirectCast(sRoot.SelectSingleNode("EventViewer/ExternalCssPaths"), XmlElement))
         Dim ExternalScriptPaths As List(Of String) = GetExternalPaths(DirectCast(sRoot.SelectSingleNode("EventViewer/ExternalScriptPaths"), XmlElement))
-        ' GetViewersWithAccess is declared to return List(Of ViewerAccess), but this cast
-        ' depends on it actually returning a ViewerAccessList. If that method returns any
-        ' other list type, this line throws InvalidCastException.
-        Dim viewers As ViewerAccessList = DirectCast(GetViewersWithAccess(DirectCast(sRoot.SelectSingleNode("EventViewer/AccessList"), XmlElement)), ViewerAccessList)
+        Dim viewers As ViewerAccessList = GetViewersWithAccess(DirectCast(sRoot.SelectSingleNode("EventViewer/AccessList"), XmlElement))
         Dim detailedMessages As Boolean = GetBoolean(sRoot.SelectSingleNode("EventViewer/DefaultFilter/DetailedEventMessages"), "value", True)
         ' The value is clamped to -1..1000000 without taking the absolute value. For example,
         ' -50 becomes -1 and 2000000 becomes 1000000; the default is 5000.
@@ -510,8 +507,7 @@ Friend NotInheritable Class RSManager
                 End If
             Next
         End If
-        Dim retVal As EventTypeLogProfile = New EventTypeLogProfile(eventName, detail)
-        Return retVal
+        Return New EventTypeLogProfile(eventName, detail)
     End Function
 
     Private Shared Function GetEventTypeProfiles(ByVal root As XmlElement) As List(Of EventTypeLogProfile)

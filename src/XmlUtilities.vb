@@ -487,7 +487,6 @@ Friend NotInheritable Class XmlUtilities
                 sb.AppendLine(My.Resources.EventLogErrorComment)
                 sb.AppendLine()
                 sb.AppendLine(sr.ReadToEnd())
-                sr.ReadToEnd()
                 sr.Close()
             End Using
 
