@@ -57,7 +57,7 @@ Class EmailSettings
 
     Friend Shared ReadOnly Property Password() As String
         Get
-            Return SettingsBag.SmtpServer.PassWord
+            Return SettingsBag.SmtpServer.Password
         End Get
     End Property
 

@@ -8,8 +8,8 @@ Friend Class LogFilters
 
   Private _DefaultAction As LogFiltersDefaultActions
 
-  Friend Sub New(ByVal match As LogFiltersDefaultActions, ByVal filters As List(Of LogFilter))
-    _DefaultAction = match
+  Friend Sub New(ByVal defaultAction As LogFiltersDefaultActions, ByVal filters As List(Of LogFilter))
+    _DefaultAction = defaultAction
     For Each item As LogFilter In filters
       Me.Add(item)
     Next

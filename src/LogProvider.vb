@@ -68,8 +68,8 @@ Public NotInheritable Class LogProvider
     Dim raisedError As WebBaseErrorEvent = TryCast(raisedEvent, WebBaseErrorEvent)
     If raisedError IsNot Nothing Then Return raisedError.ErrorException
     'Deal with the manual exeception types
-    Dim raisedEx As CustomEvent = TryCast(raisedEvent, CustomEvent)
-    If raisedEx Is Nothing = False Then Return raisedEx.Exception
+    Dim raisedCustom As CustomEvent = TryCast(raisedEvent, CustomEvent)
+    If raisedCustom Is Nothing = False Then Return raisedCustom.Exception
     'If the exception source was not found in the event recorded, try getting the last error from the web server
     If HttpContext.Current IsNot Nothing AndAlso HttpContext.Current.Server Is Nothing = False Then
       Dim objException As Exception = HttpContext.Current.Server.GetLastError
@@ -121,8 +121,8 @@ Public NotInheritable Class LogProvider
     Dim raisedHeartbeat As WebHeartbeatEvent = TryCast(raisedEvent, WebHeartbeatEvent)
     If raisedHeartbeat IsNot Nothing Then Return EventLogTypes.Heartbeat
     'This may have the type within it
-    Dim raisedEx As CustomEvent = TryCast(raisedEvent, CustomEvent)
-    If raisedEx IsNot Nothing Then Return raisedEx.EventType
+    Dim raisedCustom As CustomEvent = TryCast(raisedEvent, CustomEvent)
+    If raisedCustom IsNot Nothing Then Return raisedCustom.EventType
     Return EventLogTypes.Information
   End Function
   ''' <summary>
@@ -177,8 +177,8 @@ Public NotInheritable Class LogProvider
 
     '-- Log Thread data when available
     If bExDetails Then
-      Dim xmlThread As WebThreadInformation = GetThreadInformation(raisedEvent)
-      If xmlThread IsNot Nothing Then xmlEvent.DocumentElement.AppendChild(XmlUtilities.ThreadInformationXml(xmlEvent, xmlThread))
+      Dim threadInfo As WebThreadInformation = GetThreadInformation(raisedEvent)
+      If threadInfo IsNot Nothing Then xmlEvent.DocumentElement.AppendChild(XmlUtilities.ThreadInformationXml(xmlEvent, threadInfo))
     End If
 
     '-- Log the exception details in case the exception is present and is selected to be logged

@@ -285,23 +285,23 @@ Public NotInheritable Class EventViewer : Implements System.Web.IHttpHandler
         Dim intMins As Integer
         Dim strOffSet As String = ""
         Dim offSetText As String = ""
-        Dim utcText As TimeSpan
+        Dim utcOffset As TimeSpan
 
         If LogSettings.OffsetTimeIsEnabled Then
-            utcText = LogSettings.OffsetMinutes
+            utcOffset = LogSettings.OffsetMinutes
         Else
-            utcText = TimeZone.CurrentTimeZone.GetUtcOffset(Now)
+            utcOffset = TimeZone.CurrentTimeZone.GetUtcOffset(Now)
         End If
-        If utcText.Minutes = 0 Then
-            intHours = utcText.Hours
+        If utcOffset.Minutes = 0 Then
+            intHours = utcOffset.Hours
             offSetText = intHours.ToString(LogSettings.DefaultCulture)
         Else
-            intHours = utcText.Hours
+            intHours = utcOffset.Hours
             strOffSet = intHours.ToString(LogSettings.DefaultCulture) & ":"
-            intMins = Math.Abs(utcText.Minutes)
+            intMins = Math.Abs(utcOffset.Minutes)
             offSetText = strOffSet & intMins.ToString(LogSettings.DefaultCulture)
         End If
-        Select Case utcText.TotalMinutes
+        Select Case utcOffset.TotalMinutes
             Case Is > 0
                 Return RSManager.GetTextResource("ViewerUTCPositiveText").Replace("{0}", offSetText)
             Case Is < 0
@@ -1175,10 +1175,10 @@ Public NotInheritable Class EventViewer : Implements System.Web.IHttpHandler
         Dim logStore As String
         logStore = form("logStores")
         If logStore IsNot Nothing AndAlso [Enum].IsDefined(GetType(LogTargets), logStore) Then
-            Dim intStore As LogTargets = CType([Enum].Parse(GetType(LogTargets), logStore), LogTargets)
-            If intStore <> _Filter.Store Then
-                _Filter.Store = intStore
-                _Filter.StoreName = RSManager.GetTextResource("ViewerStoreName" & intStore.ToString())
+            Dim store As LogTargets = CType([Enum].Parse(GetType(LogTargets), logStore), LogTargets)
+            If store <> _Filter.Store Then
+                _Filter.Store = store
+                _Filter.StoreName = RSManager.GetTextResource("ViewerStoreName" & store.ToString())
                 ' Clear the current cache.
                 If Not _EventCollection Is Nothing Then _EventCollection.ClearFromCache()
             End If
@@ -1304,11 +1304,11 @@ Public NotInheritable Class EventViewer : Implements System.Web.IHttpHandler
         End If
 
         ' Sorting options
-        Dim sortDirection As String
-        sortDirection = form("sortTypes")
-        If sortDirection IsNot Nothing Then
+        Dim sortType As String
+        sortType = form("sortTypes")
+        If sortType IsNot Nothing Then
             idx = 0
-            If Int32.TryParse(sortDirection, idx) Then
+            If Int32.TryParse(sortType, idx) Then
                 _Filter.SortBy() = CType(idx, EventSortOption)
                 ' Ascending or descending.
                 If form("sortAscending") Is Nothing Then
@@ -1327,36 +1327,36 @@ Public NotInheritable Class EventViewer : Implements System.Web.IHttpHandler
     ''' <returns></returns>
     ''' <remarks></remarks>
     Private Shared Function TimeSinceEventString(ByVal eventTime As Date) As String
-        Dim testValue As String = String.Empty
+        Dim sinceText As String = String.Empty
         Dim NowTime As Date = Date.UtcNow
         ' Months condition
         If eventTime < NowTime.AddMonths(-1) Then
-            testValue = RSManager.GetTextResource("OneMonthPlusText")
+            sinceText = RSManager.GetTextResource("OneMonthPlusText")
         Else
             Dim elapsed As TimeSpan = NowTime.Subtract(eventTime)
             ' Hours and minutes condition
             Select Case elapsed.TotalMinutes
                 Case Is < 1
-                    testValue = RSManager.GetTextResource("SingleMinuteText")
+                    sinceText = RSManager.GetTextResource("SingleMinuteText")
                 Case 1 To 60
-                    testValue = RSManager.GetTextResource("MultiMinuteText").Replace("{0}", elapsed.TotalMinutes.ToString("##", LogSettings.DefaultCulture))
+                    sinceText = RSManager.GetTextResource("MultiMinuteText").Replace("{0}", elapsed.TotalMinutes.ToString("##", LogSettings.DefaultCulture))
                 Case 60 To 100
-                    testValue = RSManager.GetTextResource("SingleHourText").Replace("{0}", (elapsed.TotalHours).ToString("##", LogSettings.DefaultCulture))
+                    sinceText = RSManager.GetTextResource("SingleHourText").Replace("{0}", (elapsed.TotalHours).ToString("##", LogSettings.DefaultCulture))
                 Case 100 To 1440
-                    testValue = RSManager.GetTextResource("MultiHourText").Replace("{0}", elapsed.TotalHours.ToString("##", LogSettings.DefaultCulture))
+                    sinceText = RSManager.GetTextResource("MultiHourText").Replace("{0}", elapsed.TotalHours.ToString("##", LogSettings.DefaultCulture))
                 Case Else
                     ' Days condition
                     Dim totalDays As Int32
                     totalDays = CInt(Int(NowTime.Date.Subtract(eventTime.Date).TotalDays))
                     Select Case totalDays
                         Case 1
-                            testValue = RSManager.GetTextResource("SingleDayText")
+                            sinceText = RSManager.GetTextResource("SingleDayText")
                         Case Else
-                            testValue = RSManager.GetTextResource("MultiDayText").Replace("{0}", totalDays.ToString("##", LogSettings.DefaultCulture))
+                            sinceText = RSManager.GetTextResource("MultiDayText").Replace("{0}", totalDays.ToString("##", LogSettings.DefaultCulture))
                     End Select
             End Select
         End If
-        Return testValue
+        Return sinceText
     End Function
 
     Private Function XmlToText(ByVal xElement As XmlElement, ByVal hElement As HtmlGenericControl, ByVal level As Int32) As HtmlGenericControl

@@ -8,7 +8,7 @@ Namespace Settings
     ''' </summary>
     Friend Class EmailSettings
 
-        Friend Sub New(ByVal attachment As String, _
+        Friend Sub New(ByVal attachmentName As String, _
                        ByVal bcc As List(Of MailAddress), _
                        ByVal subject As String, _
                        ByVal header As String, _
@@ -19,7 +19,7 @@ Namespace Settings
                        ByVal format As EmailFormats, _
                        ByVal repeaterContent As String)
 
-            _AttachmentName = attachment
+            _AttachmentName = attachmentName
             _EmailBcc = bcc
             _EmailSubject = subject
             _EmailHeader = header

@@ -9,7 +9,7 @@ Namespace Settings
             _ServerAddress = server
             _Port = serverPort
             _UserName = user
-            _PassWord = pass
+            _Password = pass
             _UseSsl = ssl
         End Sub
 
@@ -34,10 +34,10 @@ Namespace Settings
             End Get
         End Property
 
-        Private _PassWord As String
-        Friend ReadOnly Property PassWord() As String
+        Private _Password As String
+        Friend ReadOnly Property Password() As String
             Get
-                Return _PassWord
+                Return _Password
             End Get
         End Property
 
