@@ -52,8 +52,8 @@ Public Class AspNetSite
     Public Function Invoke(ByVal typeName As String, ByVal methodName As String) As String
         ' Mono's cache starts its expiry timer with the due time of its first timed entry. At 0, which the
         ' settings' cacheDuration of 0 gives, the timer can fire before the cache has stored it, and the
-        ' NullReferenceException of its callback ends the process. So a long-lived entry goes first.
-        HttpRuntime.Cache.Insert("SpotAFault.Tests.ExpiryTimer", True, Nothing, Date.Now.AddDays(1), TimeSpan.Zero)
+        ' NullReferenceException of its callback ends the process. So an entry of one second goes first.
+        HttpRuntime.Cache.Insert("SpotAFault.Tests.ExpiryTimer", True, Nothing, Date.Now.AddSeconds(1), TimeSpan.Zero)
         Try
             Type.GetType(typeName).GetMethod(methodName).Invoke(Nothing, Nothing)
             Return Nothing
